@@ -541,11 +541,11 @@ Partial Friend Class SmartCard
                                 ByVal iProtocol As Integer,
             ByVal bytesExpected As Byte)
         Trace.WriteLine("Entering GetResponseData")
-        ' bytesExpected + 1 elements, sized to take every buffer slot before the status word.
-        Dim l_a_By_Results(bytesExpected) As Byte
+        ' bytesExpected elements, sized to take every buffer slot before the status word.
+        Dim l_a_By_Results(bytesExpected - 1) As Byte
 
         Dim pioSendPci As SCARD_IO_REQUEST
-        Dim abyRecv(bytesExpected + 2) As Byte 'Room for response data plus SW1/SW2 at the end.
+        Dim abyRecv(bytesExpected + 1) As Byte 'Room for the bytesExpected data bytes plus SW1/SW2 right after them.
         Dim abyCommand(5) As Byte
 
         abyCommand(0) = &H0
@@ -579,6 +579,47 @@ Partial Friend Class SmartCard
         End If
 
         Return l_a_By_Results
+    End Function
+
+    ''' <summary>
+    ''' Sends PROCESS DSRC MESSAGE with encryptedRtmData as the data field. The card answers 61 XX
+    ''' and keeps the XX plain bytes, which GetResponseData fetches.
+    ''' </summary>
+    Private Function DecryptRtmData(ByVal iCardRef As Integer, _
+                                ByVal iProtocol As Integer)
+        Trace.WriteLine("Entering DecryptRtmData")
+
+        Dim pioSendPci As SCARD_IO_REQUEST
+        Dim abyRecv(1) As Byte 'Room for SW1/SW2 only.
+        Dim abyCommand(encryptedRtmData.Length + 4) As Byte
+
+        abyCommand(0) = &H80
+        abyCommand(1) = &H2A
+        abyCommand(2) = &H80
+        abyCommand(3) = &HB0
+        abyCommand(4) = CByte(encryptedRtmData.Length)
+        Array.Copy(encryptedRtmData, 0, abyCommand, 5, encryptedRtmData.Length)
+
+        With pioSendPci
+            .dwProtocol = iProtocol
+            .dbPciLength = Len(pioSendPci)
+            Dim lRetValue As Integer = SCardTransmit(iCardRef, _
+                pioSendPci, _
+                abyCommand(0), _
+                UBound(abyCommand) - LBound(abyCommand) + 1, _
+                pioSendPci, _
+                abyRecv(0), _
+                UBound(abyRecv) - LBound(abyRecv) + 1)
+        End With
+
+        '
+        ' SW1 must equal 61, SW2 gives the number of plain bytes waiting
+        '
+        If abyRecv(0) = &H61 Then
+            Return GetResponseData(iCardRef, iProtocol, abyRecv(1))
+        Else
+            Throw New InvalidOperationException("SW1/SW2 do not equal 61XX")
+        End If
     End Function
 
     Friend Sub InitialiseCardAndDecryptRtmData()
@@ -638,8 +679,9 @@ Partial Friend Class SmartCard
                                     If InitialiseCard(colCardReaderNames.Item(i).ToString) Then
                                         If BeginTransaction() Then
                                             ' This throws when the G2 application cannot be
-                                            ' selected. The catch below only traces the exception,
-                                            ' and neither DecryptedRtmDataAvailable nor
+                                            ' selected or the card refuses the message. The catch
+                                            ' below raises RtmDataDecryptionFailed, and neither
+                                            ' DecryptedRtmDataAvailable nor
                                             ' AllPossibleCardsDownloaded is raised.
                                             abyDecryptedRtmData = OpenG2TachoApplicationAndDecryptRtmData(CardReference, CardProtocol)
                                             Trace.WriteLine("Raising DecryptedRtmDataAvailable event")
@@ -669,6 +711,7 @@ Partial Friend Class SmartCard
         Catch ex As Exception
             Dim message As String = ex.Message & " " & sCustomerID
             Trace.WriteLine(message)
+            RaiseEvent RtmDataDecryptionFailed(ex)
             bNoErrors = True
         Finally
             If Not bNoErrors Then

@@ -40,7 +40,7 @@ Module Utils
         ' no points
     End Sub
 
-    Friend Function GetHexLorR(Value As Integer, bLeft As Boolean) As String
+    Friend Function GetHexLorR(Value As Integer, Optional bLeft As Boolean = False) As String
         Dim sHex As String
         sHex = Hex(Value)'Left and right - incoming 2 bytes
         Select Case Len(sHex)

@@ -324,7 +324,7 @@ Module modScardAPI
 		FILE_LOC_CARD_CERT = -16128
 		FILE_LOC_CA_CERT = -16120
 		FILE_LOC_IDENTIFICATION = &H520S
-		FILE_LOC_CARD_DOWNLOAD_DRI = &H50EuS
+		FILE_LOC_CARD_DOWNLOAD = &H50EuS
 		FILE_LOC_DRIVING_LICENCE_INFO = &H521S
 		FILE_LOC_EVENTS_DATA = &H502S
 		FILE_LOC_FAULTS_DATA = &H503S
@@ -347,8 +347,9 @@ Module modScardAPI
 		FILE_LOC_CA_CERT = -16120
 		FILE_LOC_CARD_CERT = -16128
 		FILE_LOC_IDENTIFICATION = &H520S
-		FILE_LOC_CARD_DOWNLOAD_WRK = &H509US
+		FILE_LOC_CARD_DOWNLOAD = &H509US
 		FILE_LOC_CALIBRATION = &H50AS
+		FILE_LOC_SENSOR_INSTALLATION = &H50BS
 		FILE_LOC_EVENTS_DATA = &H502S
 		FILE_LOC_FAULTS_DATA = &H503S
 		FILE_LOC_DRIVER_ACTIVITY_DATA = &H504S
@@ -370,6 +371,7 @@ Module modScardAPI
 		FILE_LOC_CA_CERT = -16120
 		FILE_LOC_CONTROLER_ACT_DATA_COM = &H50DuS
 		FILE_LOC_CONTROLER_ACT_DATA_CON = &H50CuS
+		FILE_LOC_IDENTIFICATION = &H520S
 	End Enum
 	
 	Public Enum ExtraBytes
@@ -536,7 +538,7 @@ Module modScardAPI
 	Public Declare Function SCardReleaseContext Lib "winscard.dll" (ByVal hContext As Integer) As Integer
 	Public Declare Function SCardFreeMemory Lib "winscard.dll" (ByVal hContext As Integer, ByVal pvMem As Integer) As Integer
 	Public Declare Function SCardCancel Lib "winscard.dll" (ByVal hContext As Integer) As Integer
-	Public Declare Function SCardReconnect Lib "winscard.dll" (ByVal hCard As Integer, ByVal dwShareMode As Integer, ByVal dwPreferredProtocols As Integer, ByVal dwInitialization As Integer, ByRef pdwActiveProtocol As Object) As Integer
+	Public Declare Function SCardReconnect Lib "winscard.dll" (ByVal hCard As Integer, ByVal dwShareMode As Integer, ByVal dwPreferredProtocols As Integer, ByVal dwInitialization As Integer, ByRef pdwActiveProtocol As Integer) As Integer
 	Public Declare Function SCardDisconnect Lib "winscard.dll" (ByVal hCard As Integer, ByVal dwDisposition As Integer) As Integer
 	Public Declare Function SCardBeginTransaction Lib "winscard.dll" (ByVal hCard As Integer) As Integer
 	Public Declare Function SCardEndTransaction Lib "winscard.dll" (ByVal hCard As Integer, ByVal dwDisposition As Integer) As Integer
@@ -549,7 +551,7 @@ Module modScardAPI
 	Public Declare Function SCardGetAttrib Lib "winscard.dll" (ByVal hCard As Integer, ByVal dwAttrId As Integer, ByRef pbAttr As Byte, ByRef pcbAttrLen As Integer) As Integer
 	Public Declare Function SCardSetAttrib Lib "winscard.dll" (ByVal hCard As Integer, ByVal dwAttrId As Integer, ByRef pbAttr As Byte, ByVal cbAttrLen As Integer) As Integer
 	Public Declare Function SCardListReaderGroupsA Lib "winscard.dll" (ByVal hContext As Integer, ByVal mszGroups As String, ByRef pcchGroups As Integer) As Integer
-	Public Declare Function SCardListReadersA Lib "winscard.dll" (ByVal SCARDCONTEXT As Integer, ByRef mszGroups As String, ByRef mszReaders As String, ByRef pcchReaders As Integer) As Integer
+	Public Declare Function SCardListReadersA Lib "winscard.dll" (ByVal SCARDCONTEXT As Integer, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal mszGroups As String, ByVal mszReaders As String, ByRef pcchReaders As Integer) As Integer
 	Public Declare Function SCardListCardsA Lib "winscard.dll" (ByVal hContext As Integer, ByRef pbAtr As Byte, ByRef rgguidInterfaces As GUID, ByVal cguidInterfaceCount As Integer, ByVal mszCards As String, ByRef pcchCards As Integer) As Integer
 	''' <summary>
 	''' This is the same native function as SCardListCardsA, declared with Integer pointers so that
@@ -572,11 +574,11 @@ Module modScardAPI
 	Public Declare Function SCardForgetCardTypeA Lib "winscard.dll" (ByVal hContext As Integer, ByVal szCardName As String) As Integer
 	Public Declare Function SCardLocateCardsA Lib "winscard.dll" (ByVal hContext As Integer, ByVal mszCards As String, ByRef rgReaderStates As SCARD_READERSTATEA, ByVal cReaders As Integer) As Integer
 	Public Declare Function SCardGetStatusChangeA Lib "winscard.dll" (ByVal ByvalhContext As Integer, ByVal dwTimeout As Integer, ByRef rgReaderStates As SCARD_READERSTATEA, ByVal cReaders As Integer) As Integer
-	Public Declare Function SCardConnectA Lib "winscard.dll" (ByVal hContext As Integer, ByRef szReader As String, ByVal dwShareMode As Integer, ByVal dwPreferredProtocols As Integer, ByRef phCard As Integer, ByRef pdwActiveProtocol As Integer) As Integer
+	Public Declare Function SCardConnectA Lib "winscard.dll" (ByVal hContext As Integer, ByVal szReader As String, ByVal dwShareMode As Integer, ByVal dwPreferredProtocols As Integer, ByRef phCard As Integer, ByRef pdwActiveProtocol As Integer) As Integer
 	Public Declare Function SCardStatusA Lib "winscard.dll" (ByVal hCard As Integer, ByRef mszReaderNames As String, ByRef pcchReaderLen As Integer, ByRef pdwState As Integer, ByRef pdwProtocol As Integer, ByRef pbAtr As Byte, ByRef pcbAtrLen As Integer) As Integer
 	''' <summary>
 	''' A Declare without Ansi or Unicode marshals String as ANSI, which matches the A entry points
 	''' used throughout this module.
 	''' </summary>
-	Public Declare Function FormatMessageA Lib "kernel32" (ByVal dwFlags As Integer, ByVal lpSources As Integer, ByVal dwMessageId As Integer, ByVal dwLanguageId As Integer, ByRef lpBuffer As String, ByVal nSize As Integer, ByVal Arguments As Integer) As Integer
+	Public Declare Function FormatMessageA Lib "kernel32" (ByVal dwFlags As Integer, ByVal lpSources As Integer, ByVal dwMessageId As Integer, ByVal dwLanguageId As Integer, ByVal lpBuffer As String, ByVal nSize As Integer, ByVal Arguments As Integer) As Integer
 End Module
