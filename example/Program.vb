@@ -2,6 +2,9 @@
 '   list       prints the readers
 '   rtm HEX    decrypts the bytes HEX (a DSRC message) on the card(s) and prints the plain bytes,
 '              or the event that came instead
+'   read [gen2] [FILEID]
+'              downloads each card (or only the file FILEID, in hex), prints the events, writes
+'              the bytes to READER.ddd and prints their records
 Module Program
 
     Private ReadOnly Finished As New Threading.ManualResetEvent(False)
@@ -25,14 +28,57 @@ Module Program
                 iOutcomes = readers.Count
                 reader.GetDecryptedRtmData(readers, SmartCardReader.Mode.HideProgressForm, HexToBytes(If(args.Length > 1, args(1), "")))
                 Finished.WaitOne(60000)
+            Case "read"
+                AddHandler reader.ReadUpdateProgress, Sub(iPercent, iFile, iFiles, iType) Console.WriteLine("ReadUpdateProgress " & iPercent & "% file " & iFile & " of " & iFiles & ", card type " & iType)
+                AddHandler SmartCardReader.SingleCardDownloadComplete, Sub(data As Array) Console.WriteLine("SingleCardDownloadComplete " & data.Length & " bytes")
+                AddHandler SmartCardReader.GetReturnedArray, Sub(data As Array) Console.WriteLine("GetReturnedArray " & data.Length & " elements")
+                AddHandler SmartCardReader.GetReturnedArray, Sub(data As Array) abyReturned = CType(data, Byte())
+                AddHandler SmartCardReader.ReadComplete, Sub(iComplete) Console.WriteLine("ReadComplete " & iComplete)
+                AddHandler SmartCardReader.ReadComplete, Sub() Finished.Set()
+                AddHandler SmartCardReader.AllPossibleCardsDownloaded, Sub() Console.WriteLine("AllPossibleCardsDownloaded")
+                AddHandler SmartCardReader.IncorrectCardDownloadAttempted, Sub() Failed("IncorrectCardDownloadAttempted")
+                AddHandler SmartCardReader.ReadError, Sub(e As Exception) Failed("ReadError " & e.Message)
+                Dim iFileID As Integer = If(args.Length > 1 AndAlso args.Last() <> "gen2", Convert.ToInt32(args.Last(), 16), 0)
+                For Each sReaderName As String In readers
+                    Console.WriteLine("-- " & sReaderName)
+                    Finished.Reset()
+                    bFailed = False
+                    ' One reader at a time, so that the bytes that come belong to that reader.
+                    Dim colOne As New Collection
+                    colOne.Add(sReaderName)
+                    reader.ReadCard(colOne, SmartCardReader.Mode.HideProgressForm, iFileID:=iFileID, gen2Card:=args.Contains("gen2"))
+                    Finished.WaitOne(120000)
+                    If Not bFailed AndAlso abyReturned.Length > 1 Then CardDownloaded(sReaderName, abyReturned)
+                Next
             Case Else
-                Console.WriteLine("usage: Example list | rtm HEX")
+                Console.WriteLine("usage: Example list | rtm HEX | read [gen2] [FILEID]")
                 Return 2
         End Select
         Return 0
     End Function
 
-    ' Each reader gives one outcome; a failure or AllPossibleCardsDownloaded ends the run.
+    Private abyReturned As Byte()
+    Private bFailed As Boolean
+
+    ' read: an event that means nothing was downloaded.
+    Private Sub Failed(ByVal sEvent As String)
+        Console.WriteLine(sEvent)
+        bFailed = True
+    End Sub
+
+    ' Writes the card's bytes to READER.ddd and prints each record: FID(2) flag(1) LEN(2) DATA.
+    Private Sub CardDownloaded(ByVal sReaderName As String, ByVal abyData As Byte())
+        Console.WriteLine(abyData.Length & " bytes written to " & sReaderName & ".ddd")
+        IO.File.WriteAllBytes(sReaderName & ".ddd", abyData)
+        Dim i As Integer = 0
+        While i + 5 <= abyData.Length
+            Dim iLength As Integer = abyData(i + 3) * 256 + abyData(i + 4)
+            Console.WriteLine("  " & abyData(i).ToString("X2") & abyData(i + 1).ToString("X2") & If(abyData(i + 2) = 0, " data ", " signature ") & iLength)
+            i += 5 + iLength
+        End While
+    End Sub
+
+    ' rtm: each reader gives one outcome; a failure or AllPossibleCardsDownloaded ends the run.
     Private Sub Outcome(ByVal sEvent As String, Optional ByVal bLast As Boolean = False)
         Console.WriteLine(sEvent)
         If bLast OrElse Threading.Interlocked.Decrement(iOutcomes) = 0 Then Finished.Set()

@@ -25,14 +25,13 @@ Partial Friend Class SmartCard
 
 #Region "Card Types"
     ''' <summary>
-    ''' These values are compared with byte 0 of the application identification file.
-    ''' CreateFileTypeCollections and ReadCardTF test the literals 1 to 4, so the numbers must stay
-    ''' as they are.
+    ''' These values are compared with byte 0 of the application identification file, and follow
+    ''' the equipment types ET_* in modScardAPI: 3 is a control card and 4 a company card.
     ''' </summary>
     Private Const DRIVER_CARD As Byte = 1
     Private Const WORKSHOP_CARD As Byte = 2
-    Private Const COMPANY_CARD As Byte = 3
-    Private Const CONTROL_CARD As Byte = 4
+    Private Const COMPANY_CARD As Byte = 4
+    Private Const CONTROL_CARD As Byte = 3
 
 #End Region
 
@@ -505,7 +504,7 @@ Partial Friend Class SmartCard
                 colFileLocations.Add(WorkshopFileLocations.FILE_LOC_CONTROL_ACTIVITY_DATA)
                 colFileLocations.Add(WorkshopFileLocations.FILE_LOC_SPECIFIC_CONDITIONS)
 
-            Case 4 ' New to also expose required data from company and control cards
+            Case 3, 4 ' New to also expose required data from company and control cards
 
                 colFileLocations.Add(CompanyFileLocations.FILE_LOC_ICC)
                 colFileLocations.Add(CompanyFileLocations.FILE_LOC_IC)
@@ -514,8 +513,7 @@ Partial Friend Class SmartCard
                 colFileLocations.Add(CompanyFileLocations.FILE_LOC_APPLICATION_ID)
                 colFileLocations.Add(CompanyFileLocations.FILE_LOC_CARD_CERT)
                 colFileLocations.Add(CompanyFileLocations.FILE_LOC_CA_CERT)
-                colFileLocations.Add(CompanyFileLocations.FILE_LOC_CONTROLER_ACT_DATA_COM)
-                colFileLocations.Add(CompanyFileLocations.FILE_LOC_CONTROLER_ACT_DATA_CON)
+                colFileLocations.Add(If(iCardType = COMPANY_CARD, CompanyFileLocations.FILE_LOC_CONTROLER_ACT_DATA_COM, CompanyFileLocations.FILE_LOC_CONTROLER_ACT_DATA_CON))
 
         End Select
 
@@ -741,6 +739,8 @@ Partial Friend Class SmartCard
         Dim bNoErrors As Boolean = False
 
         Dim abyAppName(6) As Byte
+        ' GetReturnedArray hands on abySave at the end, so a card that is not read returns it empty.
+        ClearDownloadByteArray()
 
         Try
             If Not (gen2) Then
@@ -908,6 +908,8 @@ Partial Friend Class SmartCard
             Trace.WriteLine(message)
             bNoErrors = True
         Finally
+            RaiseEvent ReturnByteArray(abySave)
+            RaiseEvent ReadComplete(1)
             ' bNoErrors True means IncorrectCardDownloadAttempted or ReadError was raised, or an
             ' exception was caught and only traced, so AllPossibleCardsDownloaded is not raised.
             ' It is still raised when readers simply held no card.
@@ -1248,12 +1250,12 @@ Partial Friend Class SmartCard
                 ' Controller activity is 46 x NoOfControlActivityRecs + 2, for both the company
                 ' and control files.
                 If ReadMultiFile(CardReference, CardProtocol, _
-                 &HC, 46, _
+                 &HD, 46, _
                  abyResult, abyAppName, NoOfControlActivityRecs, 2, 1) Then Return True
 
             Case CompanyFileLocations.FILE_LOC_CONTROLER_ACT_DATA_CON
                 If ReadMultiFile(CardReference, CardProtocol, _
-                 &HD, _
+                 &HC, _
                  46, _
                  abyResult, abyAppName, NoOfControlActivityRecs, 2, 1) Then Return True
 

@@ -3,10 +3,10 @@ Public Class ReaderListTests
     <Fact>
     Public Sub GetCardReadersListsTheReadersOfTheFolder()
         ReaderFolder("driver1", "slot")
-        Assert.Equal({"driver1", "slot"}, Names(New SmartCardReader().GetCardReaders(0)))
+        Assert.Equal({"driver1", "slot"}, Names(CardReader.GetCardReaders(0)))
 
         ReaderFolder()
-        Assert.Empty(New SmartCardReader().GetCardReaders(0))
+        Assert.Empty(CardReader.GetCardReaders(0))
     End Sub
 
 End Class
@@ -30,9 +30,8 @@ Public Class RtmTests
 
     Private Shared Function Decrypt(ByVal sReader As String, ByVal abyMessage As Byte()) As Object()
         Using events As New Recorder
-            Dim reader As New SmartCardReader
             ReaderFolder(sReader)
-            reader.GetDecryptedRtmData(reader.GetCardReaders(0), SmartCardReader.Mode.HideProgressForm, abyMessage)
+            CardReader.GetDecryptedRtmData(CardReader.GetCardReaders(0), SmartCardReader.Mode.HideProgressForm, abyMessage)
             Return events.WaitFor("OnDecryptedRtmDataAvailable", "OnRtmDataDecryptionFailed", "OnCardNotFound", "IncorrectCardDownloadAttempted")
         End Using
     End Function

@@ -5,6 +5,12 @@ Friend Module Cards
 
     Private ReadOnly SampleFolder As String = FindSamples()
 
+    ''' <summary>
+    ''' The one SmartCardReader of the tests: SmartCard's events are Shared, so each instance
+    ''' passes on the events of every read, as a program keeps one.
+    ''' </summary>
+    Friend ReadOnly CardReader As New SmartCardReader
+
     Private Function FindSamples() As String
         Dim sFolder As String = AppDomain.CurrentDomain.BaseDirectory
         Do Until IO.Directory.Exists(IO.Path.Combine(sFolder, "stubs", "cards"))
@@ -43,6 +49,29 @@ Friend Module Cards
         Return readers.Cast(Of String)().ToArray()
     End Function
 
+    ''' <summary>
+    ''' The EFs of a card file, by FID.
+    ''' </summary>
+    Friend Function CardFiles(ByVal sCardFile As String) As Dictionary(Of String, Byte())
+        Return IO.File.ReadAllLines(sCardFile).Where(Function(l) l.StartsWith("ef ")) _
+            .Select(Function(l) l.Split(" "c)) _
+            .ToDictionary(Function(w) w(1), Function(w) Enumerable.Range(0, w(2).Length \ 2).Select(Function(i) Convert.ToByte(w(2).Substring(i * 2, 2), 16)).ToArray())
+    End Function
+
+    ''' <summary>
+    ''' The records of a download: FID(2) flag(1) LEN(2) DATA, flag 0 data and 1 signature.
+    ''' </summary>
+    Friend Function Records(ByVal abyDownload As Byte()) As List(Of (Fid As String, Signature As Boolean, Data As Byte()))
+        Dim result As New List(Of (Fid As String, Signature As Boolean, Data As Byte()))
+        Dim i As Integer = 0
+        While i < abyDownload.Length
+            Dim iLength As Integer = abyDownload(i + 3) * 256 + abyDownload(i + 4)
+            result.Add((abyDownload(i).ToString("X2") & abyDownload(i + 1).ToString("X2"), abyDownload(i + 2) = 1, abyDownload.Skip(i + 5).Take(iLength).ToArray()))
+            i += 5 + iLength
+        End While
+        Return result
+    End Function
+
 End Module
 
 ''' <summary>
@@ -56,6 +85,11 @@ Friend NotInheritable Class Recorder
     Friend ReadOnly Seen As New List(Of Object())
 
     Sub New()
+        AddHandler CardReader.ReadUpdateProgress, AddressOf Progress
+        AddHandler SmartCardReader.SingleCardDownloadComplete, AddressOf CardDownloaded
+        AddHandler SmartCardReader.GetReturnedArray, AddressOf ReturnedArray
+        AddHandler SmartCardReader.ReadComplete, AddressOf ReadComplete
+        AddHandler SmartCardReader.ReadError, AddressOf ReadError
         AddHandler SmartCardReader.OnDecryptedRtmDataAvailable, AddressOf Decrypted
         AddHandler SmartCardReader.OnRtmDataDecryptionFailed, AddressOf DecryptionFailed
         AddHandler SmartCardReader.OnCardNotFound, AddressOf CardNotFound
@@ -64,6 +98,11 @@ Friend NotInheritable Class Recorder
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        RemoveHandler CardReader.ReadUpdateProgress, AddressOf Progress
+        RemoveHandler SmartCardReader.SingleCardDownloadComplete, AddressOf CardDownloaded
+        RemoveHandler SmartCardReader.GetReturnedArray, AddressOf ReturnedArray
+        RemoveHandler SmartCardReader.ReadComplete, AddressOf ReadComplete
+        RemoveHandler SmartCardReader.ReadError, AddressOf ReadError
         RemoveHandler SmartCardReader.OnDecryptedRtmDataAvailable, AddressOf Decrypted
         RemoveHandler SmartCardReader.OnRtmDataDecryptionFailed, AddressOf DecryptionFailed
         RemoveHandler SmartCardReader.OnCardNotFound, AddressOf CardNotFound
@@ -71,6 +110,21 @@ Friend NotInheritable Class Recorder
         RemoveHandler SmartCardReader.AllPossibleCardsDownloaded, AddressOf AllDownloaded
     End Sub
 
+    Private Sub Progress(ByVal iPercent As Integer, ByVal iFile As Integer, ByVal iFiles As Integer, ByVal iCardType As Integer)
+        Received.Add({"ReadUpdateProgress", iPercent, iFile, iFiles, iCardType})
+    End Sub
+    Private Sub CardDownloaded(ByVal data As Array)
+        Received.Add({"SingleCardDownloadComplete", data})
+    End Sub
+    Private Sub ReturnedArray(ByVal data As Array)
+        Received.Add({"GetReturnedArray", data})
+    End Sub
+    Private Sub ReadComplete(ByVal iComplete As Integer)
+        Received.Add({"ReadComplete", iComplete})
+    End Sub
+    Private Sub ReadError(ByVal e As Exception)
+        Received.Add({"ReadError", e})
+    End Sub
     Private Sub Decrypted(ByVal data As Array)
         Received.Add({"OnDecryptedRtmDataAvailable", data})
     End Sub
@@ -98,6 +152,13 @@ Friend NotInheritable Class Recorder
             Seen.Add(item)
         Loop Until sNames.Contains(CStr(item(0)))
         Return item
+    End Function
+
+    ''' <summary>
+    ''' The names of the events seen so far, in order.
+    ''' </summary>
+    Friend Function SeenNames() As String()
+        Return Seen.Select(Function(item) CStr(item(0))).ToArray()
     End Function
 
 End Class
