@@ -1,5 +1,7 @@
 ' Example: drives SmartCardReader as a caller would.
-'   list       prints the readers
+'   list [SECONDS]
+'              prints the readers; with SECONDS, polls them every second for that long and prints
+'              each status event
 '   rtm HEX    decrypts the bytes HEX (a DSRC message) on the card(s) and prints the plain bytes,
 '              or the event that came instead
 '   read [gen2] [FILEID]
@@ -8,24 +10,27 @@
 Module Program
 
     Private ReadOnly Finished As New Threading.ManualResetEvent(False)
-    Private iOutcomes As Integer
 
     Function Main(ByVal args As String()) As Integer
         Dim reader As New SmartCardReader
         Dim readers As Collection = reader.GetCardReaders(0)
+        AddHandler SmartCardReader.ReadComplete, Sub() Finished.Set()
 
         Select Case If(args.Length > 0, args(0), "")
             Case "list"
                 For Each name As String In readers
                     Console.WriteLine(name)
                 Next
+                If args.Length > 1 Then
+                    AddHandler SmartCardReader.GetCardStatusEvent, Sub(sATR, sStatus) Console.WriteLine(Now.ToString("HH:mm:ss") & " ATR [" & sATR & "] " & sStatus.Replace(vbCrLf, " "))
+                    reader.GetCardReaders(1000)
+                    Threading.Thread.Sleep(CInt(args(1)) * 1000)
+                End If
             Case "rtm"
-                AddHandler SmartCardReader.OnDecryptedRtmDataAvailable, Sub(data As Array) Outcome("OnDecryptedRtmDataAvailable " & BitConverter.ToString(CType(data, Byte())).Replace("-", " "))
-                AddHandler SmartCardReader.IncorrectCardDownloadAttempted, Sub() Outcome("IncorrectCardDownloadAttempted")
-                AddHandler SmartCardReader.OnCardNotFound, Sub() Outcome("OnCardNotFound")
-                AddHandler SmartCardReader.OnRtmDataDecryptionFailed, Sub(e As Exception) Outcome("OnRtmDataDecryptionFailed " & e.Message, True)
-                AddHandler SmartCardReader.AllPossibleCardsDownloaded, Sub() Outcome("AllPossibleCardsDownloaded", True)
-                iOutcomes = readers.Count
+                AddHandler SmartCardReader.OnDecryptedRtmDataAvailable, Sub(data As Array) Console.WriteLine("OnDecryptedRtmDataAvailable " & BitConverter.ToString(CType(data, Byte())).Replace("-", " "))
+                AddHandler SmartCardReader.IncorrectCardDownloadAttempted, Sub() Console.WriteLine("IncorrectCardDownloadAttempted")
+                AddHandler SmartCardReader.OnCardNotFound, Sub() Console.WriteLine("OnCardNotFound")
+                AddHandler SmartCardReader.OnRtmDataDecryptionFailed, Sub(e As Exception) Console.WriteLine("OnRtmDataDecryptionFailed " & e.Message)
                 reader.GetDecryptedRtmData(readers, SmartCardReader.Mode.HideProgressForm, HexToBytes(If(args.Length > 1, args(1), "")))
                 Finished.WaitOne(60000)
             Case "read"
@@ -34,7 +39,6 @@ Module Program
                 AddHandler SmartCardReader.GetReturnedArray, Sub(data As Array) Console.WriteLine("GetReturnedArray " & data.Length & " elements")
                 AddHandler SmartCardReader.GetReturnedArray, Sub(data As Array) abyReturned = CType(data, Byte())
                 AddHandler SmartCardReader.ReadComplete, Sub(iComplete) Console.WriteLine("ReadComplete " & iComplete)
-                AddHandler SmartCardReader.ReadComplete, Sub() Finished.Set()
                 AddHandler SmartCardReader.AllPossibleCardsDownloaded, Sub() Console.WriteLine("AllPossibleCardsDownloaded")
                 AddHandler SmartCardReader.IncorrectCardDownloadAttempted, Sub() Failed("IncorrectCardDownloadAttempted")
                 AddHandler SmartCardReader.ReadError, Sub(e As Exception) Failed("ReadError " & e.Message)
@@ -51,7 +55,7 @@ Module Program
                     If Not bFailed AndAlso abyReturned.Length > 1 Then CardDownloaded(sReaderName, abyReturned)
                 Next
             Case Else
-                Console.WriteLine("usage: Example list | rtm HEX | read [gen2] [FILEID]")
+                Console.WriteLine("usage: Example list [SECONDS] | rtm HEX | read [gen2] [FILEID]")
                 Return 2
         End Select
         Return 0
@@ -76,12 +80,6 @@ Module Program
             Console.WriteLine("  " & abyData(i).ToString("X2") & abyData(i + 1).ToString("X2") & If(abyData(i + 2) = 0, " data ", " signature ") & iLength)
             i += 5 + iLength
         End While
-    End Sub
-
-    ' rtm: each reader gives one outcome; a failure or AllPossibleCardsDownloaded ends the run.
-    Private Sub Outcome(ByVal sEvent As String, Optional ByVal bLast As Boolean = False)
-        Console.WriteLine(sEvent)
-        If bLast OrElse Threading.Interlocked.Decrement(iOutcomes) = 0 Then Finished.Set()
     End Sub
 
     Private Function HexToBytes(ByVal sHex As String) As Byte()

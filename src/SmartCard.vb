@@ -712,6 +712,7 @@ Partial Friend Class SmartCard
             RaiseEvent RtmDataDecryptionFailed(ex)
             bNoErrors = True
         Finally
+            RaiseEvent ReadComplete(1)
             If Not bNoErrors Then
                 RaiseEvent AllPossibleCardsDownloaded()
             End If
@@ -2086,6 +2087,8 @@ Partial Friend Class SmartCard
                 End If
 
                 lRet = SCardReleaseContext(miContext)
+                ' The ended context is forgotten, so the next InitialiseCard establishes a new one.
+                miContext = 0
 
                 If ReaderState(0).cbAtr > 0 Then
                     sATR = ATRasString(ReaderState(0).rgbAtr, ReaderState(0).cbAtr)

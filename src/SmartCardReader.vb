@@ -306,8 +306,10 @@ Public Class SmartCardReader
 
     ' The Collection is 1-based, so the loop runs from 1 to Count.
     For intCtr = 1 To intCount
+      ' Each tick reports what it read: nothing when it cannot connect (no card in the reader).
+      sATR = ""
+      sStatus = ""
       GetCardStatus(colCardReaders(intCtr), sStatus, bCardIN, sATR)
-      sATR = sATR
       sStatus += vbCrLf
       RaiseEvent GetCardStatusEvent(sATR, sStatus)
     Next

@@ -3,7 +3,7 @@
 
 Friend Module Cards
 
-    Private ReadOnly SampleFolder As String = FindSamples()
+    Friend ReadOnly SampleFolder As String = FindSamples()
 
     ''' <summary>
     ''' The one SmartCardReader of the tests: SmartCard's events are Shared, so each instance
@@ -86,6 +86,7 @@ Friend NotInheritable Class Recorder
 
     Sub New()
         AddHandler CardReader.ReadUpdateProgress, AddressOf Progress
+        AddHandler SmartCardReader.GetCardStatusEvent, AddressOf CardStatus
         AddHandler SmartCardReader.SingleCardDownloadComplete, AddressOf CardDownloaded
         AddHandler SmartCardReader.GetReturnedArray, AddressOf ReturnedArray
         AddHandler SmartCardReader.ReadComplete, AddressOf ReadComplete
@@ -99,6 +100,7 @@ Friend NotInheritable Class Recorder
 
     Public Sub Dispose() Implements IDisposable.Dispose
         RemoveHandler CardReader.ReadUpdateProgress, AddressOf Progress
+        RemoveHandler SmartCardReader.GetCardStatusEvent, AddressOf CardStatus
         RemoveHandler SmartCardReader.SingleCardDownloadComplete, AddressOf CardDownloaded
         RemoveHandler SmartCardReader.GetReturnedArray, AddressOf ReturnedArray
         RemoveHandler SmartCardReader.ReadComplete, AddressOf ReadComplete
@@ -110,6 +112,9 @@ Friend NotInheritable Class Recorder
         RemoveHandler SmartCardReader.AllPossibleCardsDownloaded, AddressOf AllDownloaded
     End Sub
 
+    Private Sub CardStatus(ByVal sATR As String, ByVal sStatus As String)
+        Received.Add({"GetCardStatusEvent", sATR, sStatus})
+    End Sub
     Private Sub Progress(ByVal iPercent As Integer, ByVal iFile As Integer, ByVal iFiles As Integer, ByVal iCardType As Integer)
         Received.Add({"ReadUpdateProgress", iPercent, iFile, iFiles, iCardType})
     End Sub
@@ -146,11 +151,16 @@ Friend NotInheritable Class Recorder
     ''' kept in Seen too.
     ''' </summary>
     Friend Function WaitFor(ParamArray sNames As String()) As Object()
+        Return WaitFor(Function(item) sNames.Contains(CStr(item(0))), String.Join(" or ", sNames))
+    End Function
+
+    Friend Function WaitFor(ByVal bWanted As Func(Of Object(), Boolean), ByVal sWhat As String) As Object()
         Dim item As Object() = Nothing
+        Dim dtDeadline As Date = Now.AddSeconds(30)
         Do
-            Assert.True(Received.TryTake(item, 30000), "no " & String.Join(" or ", sNames) & " within 30 s")
+            Assert.True(Received.TryTake(item, CInt(Math.Max(0, (dtDeadline - Now).TotalMilliseconds))), "no " & sWhat & " within 30 s")
             Seen.Add(item)
-        Loop Until sNames.Contains(CStr(item(0)))
+        Loop Until bWanted(item)
         Return item
     End Function
 
