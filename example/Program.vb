@@ -4,9 +4,9 @@
 '              each status event
 '   rtm HEX    decrypts the bytes HEX (a DSRC message) on the card(s) and prints the plain bytes,
 '              or the event that came instead
-'   read [gen2] [FILEID]
+'   read [gen2] [progress] [FILEID]
 '              downloads each card (or only the file FILEID, in hex), prints the events, writes
-'              the bytes to READER.ddd and prints their records
+'              the bytes to READER.ddd and prints their records; progress shows the progress form
 Module Program
 
     Private ReadOnly Finished As New Threading.ManualResetEvent(False)
@@ -42,7 +42,9 @@ Module Program
                 AddHandler SmartCardReader.AllPossibleCardsDownloaded, Sub() Console.WriteLine("AllPossibleCardsDownloaded")
                 AddHandler SmartCardReader.IncorrectCardDownloadAttempted, Sub() Failed("IncorrectCardDownloadAttempted")
                 AddHandler SmartCardReader.ReadError, Sub(e As Exception) Failed("ReadError " & e.Message)
-                Dim iFileID As Integer = If(args.Length > 1 AndAlso args.Last() <> "gen2", Convert.ToInt32(args.Last(), 16), 0)
+                Dim sFileID As String = args.Skip(1).FirstOrDefault(Function(a) a <> "gen2" AndAlso a <> "progress")
+                Dim iFileID As Integer = If(sFileID Is Nothing, 0, Convert.ToInt32(sFileID, 16))
+                Dim bProgress As Boolean = args.Contains("progress")
                 For Each sReaderName As String In readers
                     Console.WriteLine("-- " & sReaderName)
                     Finished.Reset()
@@ -50,12 +52,16 @@ Module Program
                     ' One reader at a time, so that the bytes that come belong to that reader.
                     Dim colOne As New Collection
                     colOne.Add(sReaderName)
-                    reader.ReadCard(colOne, SmartCardReader.Mode.HideProgressForm, iFileID:=iFileID, gen2Card:=args.Contains("gen2"))
-                    Finished.WaitOne(120000)
+                    reader.ReadCard(colOne, If(bProgress, SmartCardReader.Mode.ShowProgressForm, SmartCardReader.Mode.HideProgressForm),
+                                    iFileID:=iFileID, bTopMost:=bProgress, gen2Card:=args.Contains("gen2"))
+                    ' The form is updated through Invoke: its thread runs the message loop until ReadComplete.
+                    Do Until Finished.WaitOne(If(bProgress, 10, 120000)) OrElse Not bProgress
+                        Application.DoEvents()
+                    Loop
                     If Not bFailed AndAlso abyReturned.Length > 1 Then CardDownloaded(sReaderName, abyReturned)
                 Next
             Case Else
-                Console.WriteLine("usage: Example list [SECONDS] | rtm HEX | read [gen2] [FILEID]")
+                Console.WriteLine("usage: Example list [SECONDS] | rtm HEX | read [gen2] [progress] [FILEID]")
                 Return 2
         End Select
         Return 0

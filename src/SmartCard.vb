@@ -712,11 +712,11 @@ Partial Friend Class SmartCard
             RaiseEvent RtmDataDecryptionFailed(ex)
             bNoErrors = True
         Finally
-            RaiseEvent ReadComplete(1)
             If Not bNoErrors Then
                 RaiseEvent AllPossibleCardsDownloaded()
             End If
         End Try
+        RaiseEvent ReadComplete(1)
     End Sub
 
     '*******************************************************************************
@@ -909,8 +909,6 @@ Partial Friend Class SmartCard
             Trace.WriteLine(message)
             bNoErrors = True
         Finally
-            RaiseEvent ReturnByteArray(abySave)
-            RaiseEvent ReadComplete(1)
             ' bNoErrors True means IncorrectCardDownloadAttempted or ReadError was raised, or an
             ' exception was caught and only traced, so AllPossibleCardsDownloaded is not raised.
             ' It is still raised when readers simply held no card.
@@ -919,6 +917,9 @@ Partial Friend Class SmartCard
             End If
         End Try
 
+        ' Not reached when Abort ends the thread: Abort raises these itself, with code 0.
+        RaiseEvent ReturnByteArray(abySave)
+        RaiseEvent ReadComplete(1)
         Trace.WriteLine("EXIT : Read Card TF")
     End Sub
 

@@ -32,9 +32,8 @@ Public Class DownloadTests
             Dim lStart As Long = DateDiff("s", #1/1/1970#, Now)
             Dim abyDownload As Byte() = Download(events, bGen2)
             Dim lEnd As Long = DateDiff("s", #1/1/1970#, Now)
-            events.WaitFor("AllPossibleCardsDownloaded")
 
-            Assert.Equal(Enumerable.Repeat("ReadUpdateProgress", asFiles.Length).Concat({"SingleCardDownloadComplete", "GetReturnedArray", "ReadComplete", "AllPossibleCardsDownloaded"}), events.SeenNames())
+            Assert.Equal(Enumerable.Repeat("ReadUpdateProgress", asFiles.Length).Concat({"SingleCardDownloadComplete", "AllPossibleCardsDownloaded", "GetReturnedArray", "ReadComplete"}), events.SeenNames())
             Assert.Equal(100, events.Seen(asFiles.Length - 1)(1))
             Assert.Equal(abyDownload, CType(events.Seen(asFiles.Length)(1), Byte()))
 

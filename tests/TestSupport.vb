@@ -154,11 +154,11 @@ Friend NotInheritable Class Recorder
         Return WaitFor(Function(item) sNames.Contains(CStr(item(0))), String.Join(" or ", sNames))
     End Function
 
-    Friend Function WaitFor(ByVal bWanted As Func(Of Object(), Boolean), ByVal sWhat As String) As Object()
+    Friend Function WaitFor(ByVal bWanted As Func(Of Object(), Boolean), ByVal sWhat As String, Optional ByVal iSeconds As Integer = 30) As Object()
         Dim item As Object() = Nothing
-        Dim dtDeadline As Date = Now.AddSeconds(30)
+        Dim dtDeadline As Date = Now.AddSeconds(iSeconds)
         Do
-            Assert.True(Received.TryTake(item, CInt(Math.Max(0, (dtDeadline - Now).TotalMilliseconds))), "no " & sWhat & " within 30 s")
+            Assert.True(Received.TryTake(item, CInt(Math.Max(0, (dtDeadline - Now).TotalMilliseconds))), "no " & sWhat & " within " & iSeconds & " s")
             Seen.Add(item)
         Loop Until bWanted(item)
         Return item
