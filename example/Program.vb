@@ -55,9 +55,13 @@ Module Program
                     reader.ReadCard(colOne, If(bProgress, SmartCardReader.Mode.ShowProgressForm, SmartCardReader.Mode.HideProgressForm),
                                     iFileID:=iFileID, bTopMost:=bProgress, gen2Card:=args.Contains("gen2"))
                     ' The form is updated through Invoke: its thread runs the message loop until ReadComplete.
-                    Do Until Finished.WaitOne(If(bProgress, 10, 120000)) OrElse Not bProgress
-                        Application.DoEvents()
-                    Loop
+                    If bProgress Then
+                        Do Until Finished.WaitOne(10)
+                            Application.DoEvents()
+                        Loop
+                    Else
+                        Finished.WaitOne(120000)
+                    End If
                     If Not bFailed AndAlso abyReturned.Length > 1 Then CardDownloaded(sReaderName, abyReturned)
                 Next
             Case Else
