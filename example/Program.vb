@@ -14,7 +14,6 @@ Module Program
     Function Main(ByVal args As String()) As Integer
         Dim reader As New SmartCardReader
         Dim readers As Collection = reader.GetCardReaders(0)
-        AddHandler SmartCardReader.ReadComplete, Sub() Finished.Set()
 
         Select Case If(args.Length > 0, args(0), "")
             Case "list"
@@ -31,6 +30,7 @@ Module Program
                 AddHandler SmartCardReader.IncorrectCardDownloadAttempted, Sub() Console.WriteLine("IncorrectCardDownloadAttempted")
                 AddHandler SmartCardReader.OnCardNotFound, Sub() Console.WriteLine("OnCardNotFound")
                 AddHandler SmartCardReader.OnRtmDataDecryptionFailed, Sub(e As Exception) Console.WriteLine("OnRtmDataDecryptionFailed " & e.Message)
+                AddHandler SmartCardReader.ReadComplete, Sub() Finished.Set()
                 reader.GetDecryptedRtmData(readers, SmartCardReader.Mode.HideProgressForm, HexToBytes(If(args.Length > 1, args(1), "")))
                 Finished.WaitOne(60000)
             Case "read"
@@ -42,6 +42,8 @@ Module Program
                 AddHandler SmartCardReader.AllPossibleCardsDownloaded, Sub() Console.WriteLine("AllPossibleCardsDownloaded")
                 AddHandler SmartCardReader.IncorrectCardDownloadAttempted, Sub() Failed("IncorrectCardDownloadAttempted")
                 AddHandler SmartCardReader.ReadError, Sub(e As Exception) Failed("ReadError " & e.Message)
+                ' Added last, so that every event line is printed before the main thread goes on.
+                AddHandler SmartCardReader.ReadComplete, Sub() Finished.Set()
                 Dim sFileID As String = args.Skip(1).FirstOrDefault(Function(a) a <> "gen2" AndAlso a <> "progress")
                 Dim iFileID As Integer = If(sFileID Is Nothing, 0, Convert.ToInt32(sFileID, 16))
                 Dim bProgress As Boolean = args.Contains("progress")
