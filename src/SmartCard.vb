@@ -237,8 +237,9 @@ Partial Friend Class SmartCard
         Trace.WriteLine("Pre-Reader Init Sleep complete.")
 
         '
-        ' Establish the current context to the resource manager.
+        ' Establish the current context to the resource manager, releasing the previous one.
         '
+        If miContext <> 0 Then SCardReleaseContext(miContext)
         miContext = 0
 
         lCount = 1
@@ -406,6 +407,8 @@ Partial Friend Class SmartCard
     Private Function GetCardType(ByRef abyAppName() As Byte, _
                                  Optional ByRef iCardType As Integer = DRIVER_CARD) As Boolean
         Dim abyResult(1) As Byte
+        ' 0 is no card type: it stays when the type cannot be read.
+        iCardType = 0
 
         Try
             'Additional bytes used to define card type allow for cards programmed
@@ -440,9 +443,8 @@ Partial Friend Class SmartCard
             EndTransaction()
         End Try
 
-        ' If all three reads fail without an exception, the result is still True and iCardType
-        ' keeps the value it had on entry.
-        Return True
+        ' All three reads failed without an exception.
+        Return False
 
     End Function
 
@@ -544,12 +546,12 @@ Partial Friend Class SmartCard
 
         Dim pioSendPci As SCARD_IO_REQUEST
         Dim abyRecv(bytesExpected + 1) As Byte 'Room for the bytesExpected data bytes plus SW1/SW2 right after them.
-        Dim abyCommand(5) As Byte
+        Dim abyCommand(4) As Byte
 
         abyCommand(0) = &H0
         abyCommand(1) = &HC0
-        abyCommand(2) = &H4
-        abyCommand(3) = &HC
+        abyCommand(2) = &H0
+        abyCommand(3) = &H0
         abyCommand(4) = bytesExpected
 
         With pioSendPci
@@ -877,12 +879,12 @@ Partial Friend Class SmartCard
                                                 End If
                                                 If SelectFile(CardReference, CardProtocol, &H5, iLocByteTwo, sError) Then
                                                     ' This writes 4 bytes at offset 0: the seconds from
-                                                    ' 1970-01-01 to the local time Now, as hex. For
+                                                    ' 1970-01-01 to the UTC time now, as hex. For
                                                     ' 1,000,000,000 seconds Hex gives "3B9ACA00",
                                                     ' written as 3B 9A CA 00. The write comes after
                                                     ' SingleCardDownloadComplete, and its outcome is
                                                     ' passed to no event.
-                                                    UpdateBinary(CardReference, CardProtocol, 4, Hex(DateDiff("s", New Date(1970, 1, 1), Now, FirstDayOfWeek.Sunday)))
+                                                    UpdateBinary(CardReference, CardProtocol, 4, Hex(DateDiff("s", New Date(1970, 1, 1), Date.UtcNow, FirstDayOfWeek.Sunday)))
 
                                                 End If
 
@@ -1372,12 +1374,12 @@ Partial Friend Class SmartCard
             iLen = ExpectedLen + ExtraBytes
         End If
 
-        ' Files longer than 255 bytes are read in passes. HighByte is expected to hold the number
-        ' of full 255-byte chunks, and the last pass reads the remainder TempLen. For 600 bytes
-        ' this gives 255 bytes at offset 0, 255 at offset 255, then 90 at offset 510. When iLen is
-        ' an exact multiple of 255, TempLen is 0 and the last pass asks for 0 bytes.
+        ' Files longer than 255 bytes are read in passes. HighByte holds the number of full
+        ' 255-byte passes before the last, and the last pass reads the remaining 1 to 255 bytes,
+        ' TempLen. For 600 bytes this gives 255 bytes at offset 0, 255 at offset 255, then 90 at
+        ' offset 510; for 510 bytes, 255 at offset 0 and 255 at offset 255.
         If iLen > 255 Then
-            HighByte = iLen / 255
+            HighByte = (iLen - 1) / 255
             RoundDown(HighByte)
             TempLen = iLen - (HighByte * 255)
         Else
@@ -1697,12 +1699,12 @@ Partial Friend Class SmartCard
                 If SW2 = &H86 Then
                     GetBinaryError = "Error when using " & sFunc & "." & vbCrLf & _
                                      "No file has been selected."
-                    Err.Raise(vbObjectError, "GetBinaryError", sError)
+                    Err.Raise(vbObjectError, "GetBinaryError", GetBinaryError)
                 End If
                 If SW2 = &H82 Then
                     GetBinaryError = "Error when using " & sFunc & "." & vbCrLf & _
                                      "Access Control is not permitted, try using encryption."
-                    Err.Raise(vbObjectError, "GetBinaryError", sError)
+                    Err.Raise(vbObjectError, "GetBinaryError", GetBinaryError)
                 End If
                 Exit Function
 
@@ -1710,35 +1712,35 @@ Partial Friend Class SmartCard
 
                 GetBinaryError = "Error when using " & sFunc & "." & vbCrLf & _
                                  "Selected offset is not compatible."
-                Err.Raise(vbObjectError, "GetBinaryError", sError)
+                Err.Raise(vbObjectError, "GetBinaryError", GetBinaryError)
                 Exit Function
 
             Case &H67, &H6C
 
                 GetBinaryError = "Error when using " & sFunc & "." & vbCrLf & _
                                  "The size of data to be read is not compatible."
-                Err.Raise(vbObjectError, "GetBinaryError", sError)
+                Err.Raise(vbObjectError, "GetBinaryError", GetBinaryError)
                 Exit Function
 
             Case &H64, &H65
 
                 GetBinaryError = "Error when using " & sFunc & "." & vbCrLf & _
                                  "The selected file is corrupted."
-                Err.Raise(vbObjectError, "GetBinaryError", sError)
+                Err.Raise(vbObjectError, "GetBinaryError", GetBinaryError)
                 Exit Function
 
             Case &H62
 
                 GetBinaryError = "Error when using " & sFunc & "." & vbCrLf & _
                                  "Integrity error."
-                Err.Raise(vbObjectError, "GetBinaryError", sError)
+                Err.Raise(vbObjectError, "GetBinaryError", GetBinaryError)
                 Exit Function
 
         End Select
 
         GetBinaryError = "Error when using " & sFunc & "." & vbCrLf & _
                                  "Unknown error attempting to " & sFunc & "."
-        Err.Raise(vbObjectError, "GetBinaryError", sError)
+        Err.Raise(vbObjectError, "GetBinaryError", GetBinaryError)
 
     End Function
 
@@ -2058,7 +2060,7 @@ Partial Friend Class SmartCard
 
     Friend Function GetCardStatus(ByVal sReaderName As String, _
                                   ByRef sStatus As String, ByRef CardIn As Boolean, ByRef sATR As String) As Boolean
-        Dim lRet, lPtrReaderStates, lCount As Integer
+        Dim lRet, lPtrReaderStates, lCount, lNewContext As Integer
         Dim ReaderState(2) As SCARD_READERSTATEA
 
         ' The state is read only after connecting and beginning a transaction. If either fails,
@@ -2070,9 +2072,9 @@ Partial Friend Class SmartCard
 
                 sATR = ""
 
-                ' The parentheses pass a copy of miContext, so this call does not change
-                ' miContext. The status query and the release below use the existing context.
-                lRet = SCardEstablishContext(SCARD_SCOPE_SYSTEM, 0, 0, (miContext))
+                ' This context goes to lNewContext and is released below; the status query and
+                ' the release of miContext use the existing context.
+                lRet = SCardEstablishContext(SCARD_SCOPE_SYSTEM, 0, 0, lNewContext)
 
                 lCount = 1
 
@@ -2088,6 +2090,7 @@ Partial Friend Class SmartCard
                 End If
 
                 lRet = SCardReleaseContext(miContext)
+                SCardReleaseContext(lNewContext)
                 ' The ended context is forgotten, so the next InitialiseCard establishes a new one.
                 miContext = 0
 

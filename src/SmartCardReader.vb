@@ -25,6 +25,10 @@ Public Class SmartCardReader
   Public sErrorFileName As String
   Public sCustomerID As String
   Private t As Threading.Thread
+  ''' <summary>
+  ''' True from the start of a read or decryption until its ReadComplete or Abort.
+  ''' </summary>
+  Private bReading As Boolean
 
   REM Delegates
   Private Delegate Sub ReadCompleteDelegate(ByVal iComplete As Integer)
@@ -75,7 +79,8 @@ Public Class SmartCardReader
 
     clsSM.EndTransaction()
     objForm.Close()
-    t.Abort()
+    If t IsNot Nothing Then t.Abort()
+    bReading = False
     clsSM.ClearDownloadByteArray()
 
     'Return empty array to the user
@@ -90,7 +95,7 @@ Public Class SmartCardReader
                               ByVal iFilesToRead As Integer, _
                               ByVal iCardType As Integer)
 
-    If objProgressBar IsNot Nothing Then
+    If objProgressBar IsNot Nothing AndAlso Not objProgressBar.IsDisposed Then
 
       'Check for multiple threads and get ready to accept calls from different process
       If objProgressBar.InvokeRequired Then
@@ -108,7 +113,7 @@ Public Class SmartCardReader
 
   Private Sub CloseProgressForm(ByVal iComplete As Integer)
 
-    If objForm IsNot Nothing Then
+    If objForm IsNot Nothing AndAlso Not objForm.IsDisposed Then
 
       'Check for multiple threads and get ready to accept calls from different process
       If objForm.InvokeRequired Then
@@ -205,6 +210,7 @@ Public Class SmartCardReader
       TimerStop()
 
       SyncLock clsSM
+        If bReading Then Exit Sub
 
         t = New Threading.Thread(AddressOf clsSM.InitialiseCardAndDecryptRtmData)
 
@@ -218,6 +224,7 @@ Public Class SmartCardReader
         Array.Copy(encryptedData, clsSM.encryptedRtmData, encryptedData.Length)
         Trace.WriteLine("encryptedRtmData: " & Utils.ToHexString(clsSM.encryptedRtmData))
 
+        bReading = True
         t.Start()
 
       End SyncLock
@@ -248,6 +255,8 @@ Public Class SmartCardReader
 
       'Allow only one thread to be active at once
       SyncLock clsSM
+        ' A call while a read or decryption runs starts nothing: that worker uses clsSM.
+        If bReading Then Exit Sub
 
         ' gen2Card picks which card read routine the worker runs.
         If gen2Card = False Then
@@ -275,16 +284,18 @@ Public Class SmartCardReader
         clsSM.allowControlCardDownload = allowControlCard
         clsSM.allowCompanyCardDownload = allowCompanyCard
 
-        ' The thread starts only after every clsSM input is set, so the worker sees the full
-        ' setup.
-        t.Start()
-
         If iMode = Mode.ShowProgressForm Then
           ' Each call builds a new form and rebinds objForm and objProgressBar, so later updates
-          ' target this form.
+          ' target this form. It is shown before the worker starts, so a read that ends at once
+          ' still closes it.
           SetupProgressForm(bTopMost)
           objForm.Show()
         End If
+
+        ' The thread starts only after every clsSM input is set, so the worker sees the full
+        ' setup.
+        bReading = True
+        t.Start()
 
       End SyncLock
 
@@ -370,6 +381,7 @@ Public Class SmartCardReader
     CloseProgressForm(iComplete)
     ' Polling was stopped when the read began and resumes here with the last interval.
     TimerStart(intInterval)
+    bReading = False
     RaiseEvent ReadComplete(iComplete)
   End Sub
   Private Sub ArrayEventHandler_ReturnByteArray(ByVal ReturnByteArray As System.Array) Handles clsSM.ReturnByteArray

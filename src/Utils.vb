@@ -31,9 +31,9 @@ Module Utils
         lVar = Len(sVar)
         For i = 1 To lVar
             If Mid(sVar, i, 1) = "." Or Mid(sVar, i, 1) = "," Then
-                ' This truncates toward zero, so 12.7 becomes 12 and -12.7 becomes -12. A value
-                ' with no separator is left unchanged.
-                Numb = CInt(Left(sVar, i - 1))
+                ' This truncates toward zero, so 12.7 becomes 12, -12.7 becomes -12 and 1.23E-05
+                ' becomes 0. A value with no separator is left unchanged.
+                Numb = Fix(Numb)
                 Exit Sub
             End If
         Next i

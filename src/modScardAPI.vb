@@ -11,9 +11,9 @@ Module modScardAPI
 		'If the Field definition includes the MarshalAs attribute with the UnmanagedType.ByValArray type,
 		'then the Field must be initialized before calling the function that accepts this structure. To initialize a Field, call the Initialize method.
 		<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.I4)> Public Data1 As Integer
-		<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.I4)> Public Data2 As Short
+		<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.I2)> Public Data2 As Short
 		<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.I2)> Public Data3 As Short
-		<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=7)> Public Data4() As Byte
+		<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=8)> Public Data4() As Byte
 		Public Sub Initialize()
 			ReDim Data4(7)
 		End Sub
@@ -155,10 +155,10 @@ Module modScardAPI
 	Public Const SCARD_ATTR_CURRENT_IO_STATE As Integer = SCARD_CLASS_ICC_STATE + &H302
 	Public Const SCARD_ATTR_ATR_STRING As Integer = SCARD_CLASS_ICC_STATE + &H303
 	Public Const SCARD_ATTR_ICC_TYPE_PER_ATR As Integer = SCARD_CLASS_ICC_STATE + &H304
-	Public Const SCARD_ATTR_ESC_RESET As Integer = SCARD_CLASS_VENDOR_DEFINED + &HA000S
-	Public Const SCARD_ATTR_ESC_CANCEL As Integer = SCARD_CLASS_VENDOR_DEFINED + &HA003S
-	Public Const SCARD_ATTR_ESC_AUTHREQUEST As Integer = SCARD_CLASS_VENDOR_DEFINED + &HA005S
-	Public Const SCARD_ATTR_MAXINPUT As Integer = SCARD_CLASS_VENDOR_DEFINED + &HA007S
+	Public Const SCARD_ATTR_ESC_RESET As Integer = SCARD_CLASS_VENDOR_DEFINED + &HA000
+	Public Const SCARD_ATTR_ESC_CANCEL As Integer = SCARD_CLASS_VENDOR_DEFINED + &HA003
+	Public Const SCARD_ATTR_ESC_AUTHREQUEST As Integer = SCARD_CLASS_VENDOR_DEFINED + &HA005
+	Public Const SCARD_ATTR_MAXINPUT As Integer = SCARD_CLASS_VENDOR_DEFINED + &HA007
 	Public Const SCARD_ATTR_DEVICE_UNIT As Integer = SCARD_CLASS_SYSTEM + &H1
 	Public Const SCARD_ATTR_DEVICE_IN_USE As Integer = SCARD_CLASS_SYSTEM + &H2
 	Public Const SCARD_ATTR_DEVICE_FRIENDLY_NAME_A As Integer = SCARD_CLASS_SYSTEM + &H3
@@ -183,7 +183,7 @@ Module modScardAPI
 	Public Const SC_DLG_NO_UI As Integer = &H2
 	Public Const SC_DLG_FORCE_UI As Integer = &H4
 	Public Const SCERR_NOCARDNAME As Integer = &H4000
-	Public Const SCERR_NOGUIDS As Integer = &H8000S
+	Public Const SCERR_NOGUIDS As Integer = &H8000
 	Public Const lNull As Integer = 0
 	
 	''' <summary>

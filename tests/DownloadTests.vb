@@ -29,9 +29,9 @@ Public Class DownloadTests
         Dim card As Dictionary(Of String, Byte()) = CardFiles(sCard)
         Dim asFiles As String() = sFiles.Split(" "c)
         Using events As New Recorder
-            Dim lStart As Long = DateDiff("s", #1/1/1970#, Now)
+            Dim lStart As Long = DateDiff("s", #1/1/1970#, Date.UtcNow)
             Dim abyDownload As Byte() = Download(events, bGen2)
-            Dim lEnd As Long = DateDiff("s", #1/1/1970#, Now)
+            Dim lEnd As Long = DateDiff("s", #1/1/1970#, Date.UtcNow)
 
             Assert.Equal(Enumerable.Repeat("ReadUpdateProgress", asFiles.Length).Concat({"SingleCardDownloadComplete", "AllPossibleCardsDownloaded", "GetReturnedArray", "ReadComplete"}), events.SeenNames())
             Assert.Equal(100, events.Seen(asFiles.Length - 1)(1))
@@ -48,11 +48,36 @@ Public Class DownloadTests
             Assert.All(downloaded.Where(Function(r) r.Signature), Sub(r) Assert.Equal(128, r.Data.Length))
             Assert.Equal(signatures.Count, signatures.Distinct().Count())
 
-            ' A driver card holds the download time afterwards: seconds since 1970 in EF 050E.
+            ' A driver card holds the download time afterwards: seconds since 1970 UTC in EF 050E.
             If card.ContainsKey("050E") Then
                 Dim lWritten As Long = CardFiles(sCard)("050E").Aggregate(0L, Function(n, b) n * 256 + b)
                 Assert.InRange(lWritten, lStart, lEnd)
             End If
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReadsAFileOfExactlyTwo255BytePasses()
+        ' Activity length 01FA (506): EF 0504 holds 4 + 506 = 510 bytes.
+        Dim sCard As String = IO.Path.Combine(ReaderFolder("driver1"), "driver1.card")
+        IO.File.WriteAllLines(sCard, IO.File.ReadAllLines(sCard).Select(Function(l) If(l.StartsWith("ef 0501"), l.Substring(0, 18) & "01FA" & l.Substring(22),
+            If(l.StartsWith("ef 0504"), "ef 0504 " & String.Concat(Enumerable.Range(0, 510).Select(Function(i) (i Mod 256).ToString("X2"))), l))))
+        Using events As New Recorder
+            Dim downloaded = Records(Download(events))
+            Assert.Equal(CardFiles(sCard)("0504"), downloaded.Single(Function(r) r.Fid = "0504" AndAlso Not r.Signature).Data)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StartsNoSecondReadWhileOneRuns()
+        ReaderFolder("driver1")
+        Using events As New Recorder
+            Dim readers As Collection = CardReader.GetCardReaders(0)
+            CardReader.ReadCard(readers, SmartCardReader.Mode.HideProgressForm)
+            CardReader.ReadCard(readers, SmartCardReader.Mode.HideProgressForm, iFileID:=&H50E)
+            events.WaitFor("ReadComplete")
+            Assert.Equal(Enumerable.Repeat("ReadUpdateProgress", 15).Concat({"SingleCardDownloadComplete", "AllPossibleCardsDownloaded", "GetReturnedArray", "ReadComplete"}), events.SeenNames())
+            Assert.Throws(Of Sdk.TrueException)(Sub() events.WaitFor(Function(e) True, "any event", 2))
         End Using
     End Sub
 

@@ -32,7 +32,10 @@ Public Class RtmTests
         Using events As New Recorder
             ReaderFolder(sReader)
             CardReader.GetDecryptedRtmData(CardReader.GetCardReaders(0), SmartCardReader.Mode.HideProgressForm, abyMessage)
-            Return events.WaitFor("OnDecryptedRtmDataAvailable", "OnRtmDataDecryptionFailed", "OnCardNotFound", "IncorrectCardDownloadAttempted")
+            Dim result As Object() = events.WaitFor("OnDecryptedRtmDataAvailable", "OnRtmDataDecryptionFailed", "OnCardNotFound", "IncorrectCardDownloadAttempted")
+            ' The decryption is over at ReadComplete; the next call is taken only then.
+            events.WaitFor("ReadComplete")
+            Return result
         End Using
     End Function
 

@@ -163,7 +163,8 @@ static int apdu(handle_t *h, const uint8_t *c, int n, uint8_t *r) {
     int k = 0, challenged = h->challenge, lc = n > 5 ? c[4] : 0;
     ef_t *ef = h->ef >= 0 ? &cd->efs[h->ef] : NULL;
     h->challenge = 0;
-    if (n >= 5 && c[0] == 0x00 && c[1] == 0xC0) { /* get response (P1 P2 not checked) */
+    if (n >= 5 && c[0] == 0x00 && c[1] == 0xC0) { /* get response: 5 bytes (P1 P2 not checked) */
+        if (n != 5) return SW(0x67, 0x00);
         if (!h->npending) return SW(0x69, 0x85);
         memcpy(r, h->pending, h->npending);
         k = h->npending;
