@@ -14,7 +14,8 @@ Public Class ProgressFormTests
         AddHandler SmartCardReader.ReadComplete, handler
         Try
             CardReader.ReadCard(CardReader.GetCardReaders(0), SmartCardReader.Mode.ShowProgressForm, bTopMost:=True)
-            Assert.True(Application.OpenForms.Count = 1 OrElse sReader Is Nothing)
+            ' Open in both cases: only this thread's message loop closes it.
+            Assert.Equal(1, Application.OpenForms.Count)
             Dim dtDeadline As Date = Now.AddSeconds(30)
             Do Until finished.WaitOne(10)
                 Application.DoEvents()
