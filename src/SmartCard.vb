@@ -464,7 +464,7 @@ Partial Friend Class SmartCard
         colFileLocations.Clear()
 
         Select Case iCardType
-            Case 1
+            Case DRIVER_CARD
                 'If a driver card has been inserted create the list of files.
                 colFileLocations.Add(DriverFileLocations.FILE_LOC_ICC)
                 colFileLocations.Add(DriverFileLocations.FILE_LOC_IC)
@@ -486,7 +486,7 @@ Partial Friend Class SmartCard
                 colFileLocations.Add(DriverFileLocations.FILE_LOC_CONTROL_ACTIVITY_DATA)
                 colFileLocations.Add(DriverFileLocations.FILE_LOC_SPECIFIC_CONDITIONS)
 
-            Case 2
+            Case WORKSHOP_CARD
                 'If a workshop card has been inserted create the list of files.
                 colFileLocations.Add(WorkshopFileLocations.FILE_LOC_ICC)
                 colFileLocations.Add(WorkshopFileLocations.FILE_LOC_IC)
@@ -506,7 +506,7 @@ Partial Friend Class SmartCard
                 colFileLocations.Add(WorkshopFileLocations.FILE_LOC_CONTROL_ACTIVITY_DATA)
                 colFileLocations.Add(WorkshopFileLocations.FILE_LOC_SPECIFIC_CONDITIONS)
 
-            Case 3, 4 ' New to also expose required data from company and control cards
+            Case CONTROL_CARD, COMPANY_CARD ' New to also expose required data from company and control cards
 
                 colFileLocations.Add(CompanyFileLocations.FILE_LOC_ICC)
                 colFileLocations.Add(CompanyFileLocations.FILE_LOC_IC)
@@ -824,11 +824,11 @@ Partial Friend Class SmartCard
                                                 Dim bReadFileStatus As Boolean
 
                                                 Select Case iCardType
-                                                    Case 1
+                                                    Case DRIVER_CARD
                                                         bReadFileStatus = ReadDriverFile(iFileToRead, abyResult, abyAppName)
-                                                    Case 2
+                                                    Case WORKSHOP_CARD
                                                         bReadFileStatus = ReadWorkshopFile(iFileToRead, abyResult, abyAppName)
-                                                    Case 3, 4
+                                                    Case CONTROL_CARD, COMPANY_CARD
                                                         bReadFileStatus = ReadControlCompanyFile(iFileToRead, abyResult, abyAppName)
                                                 End Select
 
@@ -872,9 +872,9 @@ Partial Friend Class SmartCard
                                                 ' cards and 05 09 on workshop cards, the same files
                                                 ' ReadDriverFile and ReadWorkshopFile read as
                                                 ' FILE_LOC_CARD_DOWNLOAD. Other types keep 0.
-                                                If iCardType = 1 Then
+                                                If iCardType = DRIVER_CARD Then
                                                     iLocByteTwo = &HE
-                                                ElseIf iCardType = 2 Then
+                                                ElseIf iCardType = WORKSHOP_CARD Then
                                                     iLocByteTwo = &H9
                                                 End If
                                                 If SelectFile(CardReference, CardProtocol, &H5, iLocByteTwo, sError) Then
