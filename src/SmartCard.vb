@@ -1019,7 +1019,7 @@ Partial Friend Class SmartCard
 
         'Used to hold the file locations.
         Dim bFileChosen As Boolean
-        Dim TypeByteOne As Byte, TypeByteTwo As Byte, bAuth As Boolean
+        Dim byLocationTwo As Byte, byReturnLength As Byte, bAuth As Boolean
 
         Select Case FileToRead
             'Driver Files
@@ -1036,13 +1036,13 @@ Partial Friend Class SmartCard
             Case DriverFileLocations.FILE_LOC_CA_CERT
                 If ReadCACertificate(CardReference, CardProtocol, abyResult, abyAppName) Then Return True Else Return False
             Case DriverFileLocations.FILE_LOC_IDENTIFICATION
-                TypeByteOne = &H20
-                TypeByteTwo = &H8F
+                byLocationTwo = &H20
+                byReturnLength = &H8F
                 bFileChosen = True
                 bAuth = True
             Case DriverFileLocations.FILE_LOC_DRIVING_LICENCE_INFO
-                TypeByteOne = &H21
-                TypeByteTwo = &H35
+                byLocationTwo = &H21
+                byReturnLength = &H35
                 bFileChosen = True
                 bAuth = True
             Case DriverFileLocations.FILE_LOC_EVENTS_DATA
@@ -1082,21 +1082,21 @@ Partial Friend Class SmartCard
                    280, abyResult, abyAppName, 0, 0, 1) Then Return True
 
             Case DriverFileLocations.FILE_LOC_CURRENT_USAGE
-                TypeByteOne = &H7
-                TypeByteTwo = &H13
+                byLocationTwo = &H7
+                byReturnLength = &H13
                 bFileChosen = True
                 bAuth = True
 
             Case DriverFileLocations.FILE_LOC_CONTROL_ACTIVITY_DATA
-                TypeByteOne = &H8
-                TypeByteTwo = &H2E
+                byLocationTwo = &H8
+                byReturnLength = &H2E
                 bFileChosen = True
                 bAuth = True
 
             ' The card download file is read without hashing.
             Case DriverFileLocations.FILE_LOC_CARD_DOWNLOAD
-                TypeByteOne = &HE
-                TypeByteTwo = &H4
+                byLocationTwo = &HE
+                byReturnLength = &H4
                 bFileChosen = True
 
             Case Else
@@ -1108,8 +1108,8 @@ Partial Friend Class SmartCard
 
             If SelectAndReadEF(True, _
                                &H5, _
-                               TypeByteOne, _
-                               TypeByteTwo, _
+                               byLocationTwo, _
+                               byReturnLength, _
                                abyResult, abyAppName, , , , bAuth) Then Return True
 
         End If
@@ -1124,7 +1124,7 @@ Partial Friend Class SmartCard
                                      ByRef abyResult() As Byte, _
                                      ByRef abyAppName() As Byte) As Boolean
 
-        Dim iLocByteOne As Byte, iLocByteTwo As Integer
+        Dim byLocationTwo As Byte, byReturnLength As Byte
         Dim bFileChosen As Boolean, bAuth As Boolean
 
         ' DoEvents lets the form repaint between reads. A handler run here must not start another
@@ -1144,13 +1144,13 @@ Partial Friend Class SmartCard
             Case WorkshopFileLocations.FILE_LOC_CA_CERT
                 If ReadCACertificate(CardReference, CardProtocol, abyResult, abyAppName) Then Return True Else Return False
             Case WorkshopFileLocations.FILE_LOC_IDENTIFICATION
-                iLocByteOne = &H20
-                iLocByteTwo = &HD3
+                byLocationTwo = &H20
+                byReturnLength = &HD3
                 bFileChosen = True
                 bAuth = True
             Case WorkshopFileLocations.FILE_LOC_CARD_DOWNLOAD
-                iLocByteOne = &H9
-                iLocByteTwo = &H2
+                byLocationTwo = &H9
+                byReturnLength = &H2
                 bFileChosen = True
             Case WorkshopFileLocations.FILE_LOC_CALIBRATION
                 ' Calibration is 105 x NoOfCalibRecs + 3, with the count taken from byte 10 of the
@@ -1159,8 +1159,8 @@ Partial Friend Class SmartCard
                    &HA, _
                    105, abyResult, abyAppName, NoOfCalibRecs, 3, 1) Then Return True
             Case WorkshopFileLocations.FILE_LOC_SENSOR_INSTALLATION
-                iLocByteOne = &HB
-                iLocByteTwo = &H10
+                byLocationTwo = &HB
+                byReturnLength = &H10
                 bFileChosen = True
                 bAuth = True
             Case WorkshopFileLocations.FILE_LOC_EVENTS_DATA
@@ -1195,14 +1195,14 @@ Partial Friend Class SmartCard
                    10, abyResult, abyAppName, 0, 0, 1) Then Return True
 
             Case WorkshopFileLocations.FILE_LOC_CURRENT_USAGE
-                iLocByteOne = &H7
-                iLocByteTwo = &H13
+                byLocationTwo = &H7
+                byReturnLength = &H13
                 bFileChosen = True
                 bAuth = True
 
             Case WorkshopFileLocations.FILE_LOC_CONTROL_ACTIVITY_DATA
-                iLocByteOne = &H8
-                iLocByteTwo = &H2E
+                byLocationTwo = &H8
+                byReturnLength = &H2E
                 bFileChosen = True
                 bAuth = True
 
@@ -1215,8 +1215,8 @@ Partial Friend Class SmartCard
 
             If SelectAndReadEF(True, _
                                &H5, _
-                               iLocByteOne, _
-                               CByte(iLocByteTwo), _
+                               byLocationTwo, _
+                               byReturnLength, _
                                abyResult, abyAppName, , , , bAuth) Then Return True
 
         End If
