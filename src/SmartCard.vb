@@ -417,15 +417,15 @@ Partial Friend Class SmartCard
                 Select Case l_i
                     Case 1
                         'First look for a driver card, using Tachograph card response length.
-                        ReDim abyResult(10)
+                        ReDim abyResult(EXPECTED_LENGTH_APPLICATION_ID_DRI)
                     Case 2
-                        ReDim abyResult(11)
+                        ReDim abyResult(EXPECTED_LENGTH_APPLICATION_ID_WRK)
                     Case 3
-                        ReDim abyResult(5)
+                        ReDim abyResult(EXPECTED_LENGTH_APPLICATION_ID_CON)
                 End Select
 
-                If SelectAndReadEF(True, &H5, _
-                     &H1, _
+                If SelectAndReadEF(True, LOC_BYTE_ONE_TACHOGRAPH, _
+                     LOC_BYTE_TWO_APPLICATION_ID, _
                      CByte(UBound(abyResult)), abyResult, abyAppName) Then
 
                     iCardType = abyResult(0)
@@ -873,11 +873,11 @@ Partial Friend Class SmartCard
                                                 ' ReadDriverFile and ReadWorkshopFile read as
                                                 ' FILE_LOC_CARD_DOWNLOAD. Other types keep 0.
                                                 If iCardType = DRIVER_CARD Then
-                                                    iLocByteTwo = &HE
+                                                    iLocByteTwo = LOC_BYTE_TWO_CARD_DOWNLOAD_DRI
                                                 ElseIf iCardType = WORKSHOP_CARD Then
-                                                    iLocByteTwo = &H9
+                                                    iLocByteTwo = LOC_BYTE_TWO_CARD_DOWNLOAD_WRK
                                                 End If
-                                                If SelectFile(CardReference, CardProtocol, &H5, iLocByteTwo, sError) Then
+                                                If SelectFile(CardReference, CardProtocol, LOC_BYTE_ONE_TACHOGRAPH, iLocByteTwo, sError) Then
                                                     ' This writes 4 bytes at offset 0: the seconds from
                                                     ' 1970-01-01 to the UTC time now, as hex. For
                                                     ' 1,000,000,000 seconds Hex gives "3B9ACA00",
@@ -1036,67 +1036,67 @@ Partial Friend Class SmartCard
             Case DriverFileLocations.FILE_LOC_CA_CERT
                 If ReadCACertificate(CardReference, CardProtocol, abyResult, abyAppName) Then Return True Else Return False
             Case DriverFileLocations.FILE_LOC_IDENTIFICATION
-                byLocationTwo = &H20
-                byReturnLength = &H8F
+                byLocationTwo = LOC_BYTE_TWO_IDENTIFICATION
+                byReturnLength = EXPECTED_LENGTH_IDENTIFICATION_DRI
                 bFileChosen = True
                 bAuth = True
             Case DriverFileLocations.FILE_LOC_DRIVING_LICENCE_INFO
-                byLocationTwo = &H21
-                byReturnLength = &H35
+                byLocationTwo = LOC_BYTE_TWO_DRIVER_LICENCE_INFO
+                byReturnLength = EXPECTED_LENGTH_DRIVER_LICENCE_INFO
                 bFileChosen = True
                 bAuth = True
             Case DriverFileLocations.FILE_LOC_EVENTS_DATA
                 If ReadMultiFile(CardReference, CardProtocol, _
-                   &H2, _
-                   24, abyResult, abyAppName, NoOfEvents, 0, 6) Then Return True
+                   LOC_BYTE_TWO_EVENTS_DATA, _
+                   EXPECTED_LENGTH_EVENTS_DATA, abyResult, abyAppName, NoOfEvents, 0, GROUP_RECS_EVENTS) Then Return True
 
             Case DriverFileLocations.FILE_LOC_FAULTS_DATA
                 ' Faults are 24-byte records in 2 groups of NoOfFaults each, with no header.
                 If ReadMultiFile(CardReference, CardProtocol, _
-                   &H3, _
-                   24, abyResult, abyAppName, NoOfFaults, 0, 2) Then Return True
+                   LOC_BYTE_TWO_FAULTS_DATA, _
+                   EXPECTED_LENGTH_FAULTS_DATA, abyResult, abyAppName, NoOfFaults, 0, GROUP_RECS_FAULTS) Then Return True
 
             Case DriverFileLocations.FILE_LOC_DRIVER_ACTIVITY_DATA
                 ' Activity data is NoOfActivityLength bytes plus a 4-byte header. A length of
                 ' 13776 gives 13780 bytes, read as 54 full chunks plus 10 bytes.
                 If ReadMultiFile(CardReference, CardProtocol, _
-                   &H4, _
-                   1, abyResult, abyAppName, NoOfActivityLength, 4, 1) Then Return True
+                   LOC_BYTE_TWO_DRIVER_ACTIVITIES, _
+                   1, abyResult, abyAppName, NoOfActivityLength, ExtraBytes.EXTRA_BYTES_DRI_ACTS, 1) Then Return True
 
             Case DriverFileLocations.FILE_LOC_VEHICLES_USED
                 ' Vehicles are 31 x NoOfVehicleRecs + 2; 84 records give 2606 bytes.
                 If ReadMultiFile(CardReference, CardProtocol, _
-                   &H5, _
-                   31, abyResult, abyAppName, NoOfVehicleRecs, 2, 1) Then Return True
+                   LOC_BYTE_TWO_VEHICLES_USED, _
+                   EXPECTED_LENGTH_VEHICLES_USED, abyResult, abyAppName, NoOfVehicleRecs, ExtraBytes.EXTRA_BYTES_VEHICLES_USED, 1) Then Return True
 
             Case DriverFileLocations.FILE_LOC_PLACES
                 ' Places are 10 x NoOfPlaceRecs + 1; 112 records give 1121 bytes.
                 If ReadMultiFile(CardReference, CardProtocol, _
-                   &H6, _
-                   10, abyResult, abyAppName, NoOfPlaceRecs, 1, 1) Then Return True
+                   LOC_BYTE_TWO_PLACES, _
+                   EXPECTED_LENGTH_PLACES, abyResult, abyAppName, NoOfPlaceRecs, ExtraBytes.EXTRA_BYTES_PLACES, 1) Then Return True
 
             Case DriverFileLocations.FILE_LOC_SPECIFIC_CONDITIONS
                 ' With a count of 0 this reads a fixed 280 bytes.
                 If ReadMultiFile(CardReference, CardProtocol, _
-                   &H22, _
-                   280, abyResult, abyAppName, 0, 0, 1) Then Return True
+                   LOC_BYTE_TWO_SPECIFIC_CONDITIONS, _
+                   EXPECTED_LENGTH_SPEC_COND_DRI, abyResult, abyAppName, 0, 0, 1) Then Return True
 
             Case DriverFileLocations.FILE_LOC_CURRENT_USAGE
-                byLocationTwo = &H7
-                byReturnLength = &H13
+                byLocationTwo = LOC_BYTE_TWO_CARD_CURRENT_USE
+                byReturnLength = EXPECTED_LENGTH_CARD_CURRENT_USE
                 bFileChosen = True
                 bAuth = True
 
             Case DriverFileLocations.FILE_LOC_CONTROL_ACTIVITY_DATA
-                byLocationTwo = &H8
-                byReturnLength = &H2E
+                byLocationTwo = LOC_BYTE_TWO_CONTROLER_ACTIVITY
+                byReturnLength = EXPECTED_LENGTH_CONTROL_ACTIVITY
                 bFileChosen = True
                 bAuth = True
 
             ' The card download file is read without hashing.
             Case DriverFileLocations.FILE_LOC_CARD_DOWNLOAD
-                byLocationTwo = &HE
-                byReturnLength = &H4
+                byLocationTwo = LOC_BYTE_TWO_CARD_DOWNLOAD_DRI
+                byReturnLength = EXPECTED_LENGTH_CARD_DOWNLOAD_DRI
                 bFileChosen = True
 
             Case Else
@@ -1107,7 +1107,7 @@ Partial Friend Class SmartCard
         If bFileChosen Then
 
             If SelectAndReadEF(True, _
-                               &H5, _
+                               LOC_BYTE_ONE_TACHOGRAPH, _
                                byLocationTwo, _
                                byReturnLength, _
                                abyResult, abyAppName, , , , bAuth) Then Return True
@@ -1144,65 +1144,65 @@ Partial Friend Class SmartCard
             Case WorkshopFileLocations.FILE_LOC_CA_CERT
                 If ReadCACertificate(CardReference, CardProtocol, abyResult, abyAppName) Then Return True Else Return False
             Case WorkshopFileLocations.FILE_LOC_IDENTIFICATION
-                byLocationTwo = &H20
-                byReturnLength = &HD3
+                byLocationTwo = LOC_BYTE_TWO_IDENTIFICATION
+                byReturnLength = EXPECTED_LENGTH_IDENTIFICATION_WRK
                 bFileChosen = True
                 bAuth = True
             Case WorkshopFileLocations.FILE_LOC_CARD_DOWNLOAD
-                byLocationTwo = &H9
-                byReturnLength = &H2
+                byLocationTwo = LOC_BYTE_TWO_CARD_DOWNLOAD_WRK
+                byReturnLength = EXPECTED_LENGTH_CARD_DOWNLOAD_WRK
                 bFileChosen = True
             Case WorkshopFileLocations.FILE_LOC_CALIBRATION
                 ' Calibration is 105 x NoOfCalibRecs + 3, with the count taken from byte 10 of the
                 ' workshop application identification.
                 If ReadMultiFile(CardReference, CardProtocol, _
-                   &HA, _
-                   105, abyResult, abyAppName, NoOfCalibRecs, 3, 1) Then Return True
+                   LOC_BYTE_TWO_CALIBRATION, _
+                   EXPECTED_LENGTH_CALIBRATION, abyResult, abyAppName, NoOfCalibRecs, ExtraBytes.EXTRA_BYTES_CALIBRATION, 1) Then Return True
             Case WorkshopFileLocations.FILE_LOC_SENSOR_INSTALLATION
-                byLocationTwo = &HB
-                byReturnLength = &H10
+                byLocationTwo = LOC_BYTE_TWO_SENSOR_INST_DATA
+                byReturnLength = EXPECTED_LENGTH_SENSOR_INST_DATA
                 bFileChosen = True
                 bAuth = True
             Case WorkshopFileLocations.FILE_LOC_EVENTS_DATA
                 If ReadMultiFile(CardReference, CardProtocol, _
-                   &H2, _
-                   24, abyResult, abyAppName, NoOfEvents, 0, 6) Then Return True
+                   LOC_BYTE_TWO_EVENTS_DATA, _
+                   EXPECTED_LENGTH_EVENTS_DATA, abyResult, abyAppName, NoOfEvents, 0, GROUP_RECS_EVENTS) Then Return True
 
             Case WorkshopFileLocations.FILE_LOC_FAULTS_DATA
                 If ReadMultiFile(CardReference, CardProtocol, _
-                   &H3, _
-                   24, abyResult, abyAppName, NoOfFaults, 0, 2) Then Return True
+                   LOC_BYTE_TWO_FAULTS_DATA, _
+                   EXPECTED_LENGTH_FAULTS_DATA, abyResult, abyAppName, NoOfFaults, 0, GROUP_RECS_FAULTS) Then Return True
 
             Case WorkshopFileLocations.FILE_LOC_DRIVER_ACTIVITY_DATA
                 If ReadMultiFile(CardReference, CardProtocol, _
-                   &H4, _
-                   1, abyResult, abyAppName, NoOfActivityLength, 4, 1) Then Return True
+                   LOC_BYTE_TWO_DRIVER_ACTIVITIES, _
+                   1, abyResult, abyAppName, NoOfActivityLength, ExtraBytes.EXTRA_BYTES_DRI_ACTS, 1) Then Return True
 
             Case WorkshopFileLocations.FILE_LOC_VEHICLES_USED
                 If ReadMultiFile(CardReference, CardProtocol, _
-                   &H5, _
-                   31, abyResult, abyAppName, NoOfVehicleRecs, 2, 1) Then Return True
+                   LOC_BYTE_TWO_VEHICLES_USED, _
+                   EXPECTED_LENGTH_VEHICLES_USED, abyResult, abyAppName, NoOfVehicleRecs, ExtraBytes.EXTRA_BYTES_VEHICLES_USED, 1) Then Return True
 
             Case WorkshopFileLocations.FILE_LOC_PLACES
                 If ReadMultiFile(CardReference, CardProtocol, _
-                   &H6, _
-                   10, abyResult, abyAppName, NoOfPlaceRecs, 1, 1) Then Return True
+                   LOC_BYTE_TWO_PLACES, _
+                   EXPECTED_LENGTH_PLACES, abyResult, abyAppName, NoOfPlaceRecs, ExtraBytes.EXTRA_BYTES_PLACES, 1) Then Return True
 
             Case WorkshopFileLocations.FILE_LOC_SPECIFIC_CONDITIONS
                 ' The workshop read here is a fixed 10 bytes, unlike the 280 on driver cards.
                 If ReadMultiFile(CardReference, CardProtocol, _
-                   &H22, _
-                   10, abyResult, abyAppName, 0, 0, 1) Then Return True
+                   LOC_BYTE_TWO_SPECIFIC_CONDITIONS, _
+                   EXPECTED_LENGTH_SPEC_COND_WRK, abyResult, abyAppName, 0, 0, 1) Then Return True
 
             Case WorkshopFileLocations.FILE_LOC_CURRENT_USAGE
-                byLocationTwo = &H7
-                byReturnLength = &H13
+                byLocationTwo = LOC_BYTE_TWO_CARD_CURRENT_USE
+                byReturnLength = EXPECTED_LENGTH_CARD_CURRENT_USE
                 bFileChosen = True
                 bAuth = True
 
             Case WorkshopFileLocations.FILE_LOC_CONTROL_ACTIVITY_DATA
-                byLocationTwo = &H8
-                byReturnLength = &H2E
+                byLocationTwo = LOC_BYTE_TWO_CONTROLER_ACTIVITY
+                byReturnLength = EXPECTED_LENGTH_CONTROL_ACTIVITY
                 bFileChosen = True
                 bAuth = True
 
@@ -1214,7 +1214,7 @@ Partial Friend Class SmartCard
         If bFileChosen Then
 
             If SelectAndReadEF(True, _
-                               &H5, _
+                               LOC_BYTE_ONE_TACHOGRAPH, _
                                byLocationTwo, _
                                byReturnLength, _
                                abyResult, abyAppName, , , , bAuth) Then Return True
@@ -1254,14 +1254,14 @@ Partial Friend Class SmartCard
                 ' Controller activity is 46 x NoOfControlActivityRecs + 2, for both the company
                 ' and control files.
                 If ReadMultiFile(CardReference, CardProtocol, _
-                 &HD, 46, _
-                 abyResult, abyAppName, NoOfControlActivityRecs, 2, 1) Then Return True
+                 LOC_BYTE_TWO_CONT_ACT_DATA_COMPANY, EXPECTED_LENGTH_CONTROL_ACT_DATA, _
+                 abyResult, abyAppName, NoOfControlActivityRecs, ExtraBytes.EXTRA_BYTES_CONTROLLER_ACT, 1) Then Return True
 
             Case CompanyFileLocations.FILE_LOC_CONTROLER_ACT_DATA_CON
                 If ReadMultiFile(CardReference, CardProtocol, _
-                 &HC, _
-                 46, _
-                 abyResult, abyAppName, NoOfControlActivityRecs, 2, 1) Then Return True
+                 LOC_BYTE_TWO_CONT_ACT_DATA_CONTROL, _
+                 EXPECTED_LENGTH_CONTROL_ACT_DATA, _
+                 abyResult, abyAppName, NoOfControlActivityRecs, ExtraBytes.EXTRA_BYTES_CONTROLLER_ACT, 1) Then Return True
 
             Case CompanyFileLocations.FILE_LOC_IDENTIFICATION
 
@@ -1284,8 +1284,8 @@ Partial Friend Class SmartCard
         ' InTachoFile is False, so no application is selected first and the file is selected
         ' relative to whatever is current. appName only fills the parameter.
         If SelectAndReadEF(False, _
-                    &H0, _
-                    &H2, &H19, _
+                    LOC_BYTE_ONE_ICC, _
+                    LOC_BYTE_TWO_ICC, EXPECTED_LENGTH_ICC, _
                     abyResult, appName) Then
 
             Return True
@@ -1300,8 +1300,8 @@ Partial Friend Class SmartCard
     Private Function ReadIC(ByRef CardReference As Integer, ByRef CardProtocol As Integer, ByRef abyResult() As Byte) As Boolean
 
         If SelectAndReadEF(False, _
-                    &H0, _
-                    &H5, &H8, _
+                    LOC_BYTE_ONE_IC, _
+                    LOC_BYTE_TWO_IC, EXPECTED_LENGTH_IC, _
                     abyResult, appName) Then
 
             Return True
@@ -1318,8 +1318,8 @@ Partial Friend Class SmartCard
 
         ' Certificates are selected inside the application and read without hashing.
         If SelectAndReadEF(True, _
-                    &HC1, _
-                    &H0, &HC2, _
+                    LOC_BYTE_ONE_CARD_CERTIFICATE, _
+                    LOC_BYTE_TWO_CARD_CERTIFICATE, EXPECTED_LENGTH_CARD_CERTIFICATE, _
                     abyResult, abyAppName) Then
 
             Return True
@@ -1335,8 +1335,8 @@ Partial Friend Class SmartCard
     Private Function ReadCACertificate(ByRef CardReference As Integer, ByRef CardProtocol As Integer, ByRef abyResult() As Byte, ByRef abyAppName() As Byte) As Boolean
 
         If SelectAndReadEF(True, _
-                    &HC1, _
-                    &H8, &HC2, _
+                    LOC_BYTE_ONE_CA_CERTIFICATE, _
+                    LOC_BYTE_TWO_CA_CERTIFICATE, EXPECTED_LENGTH_CA_CERTIFICATE, _
                     abyResult, abyAppName) Then
 
             Return True
@@ -1395,7 +1395,7 @@ Partial Friend Class SmartCard
             ' Every pass selects the application and the file again and hashes before reading. The
             ' hash step therefore runs for this file right before its data is read and, in
             ' InsertData, signed.
-            If SelectAndReadEF(True, &H5, LocationByteTwo, Offset, abyResult, abyAppName, _
+            If SelectAndReadEF(True, LOC_BYTE_ONE_TACHOGRAPH, LocationByteTwo, Offset, abyResult, abyAppName, _
                                CByte("&H" & GetHexLorR((i - 1) * 255, True)), _
                                CByte("&H" & GetHexLorR((i - 1) * 255, False)), , True) = True Then
 
@@ -1436,8 +1436,8 @@ Partial Friend Class SmartCard
     Private Function ReadApplicationIdentification(ByRef abyResult() As Byte, ByRef abyAppName() As Byte) As Boolean
 
         If SelectAndReadEF(True, _
-            &H5, _
-            &H1, &HA, _
+            LOC_BYTE_ONE_TACHOGRAPH, _
+            LOC_BYTE_TWO_APPLICATION_ID, EXPECTED_LENGTH_APPLICATION_ID_DRI, _
             abyResult, abyAppName, , , , True) Then
 
             ' Offsets 3 and 4 hold the event and fault record counts used by ReadMultiFile.
@@ -1464,8 +1464,8 @@ Partial Friend Class SmartCard
 
 
         If SelectAndReadEF(True, _
-            &H5, _
-            &H1, &HB, _
+            LOC_BYTE_ONE_TACHOGRAPH, _
+            LOC_BYTE_TWO_APPLICATION_ID, EXPECTED_LENGTH_APPLICATION_ID_WRK, _
             abyResult, abyAppName, , , , True) Then
 
             NoOfEvents = abyResult(&H3)
@@ -1489,8 +1489,8 @@ Partial Friend Class SmartCard
     Private Function ReadApplicationIdentificationCC(ByRef abyResult() As Byte, ByRef abyAppName() As Byte) As Boolean
 
         If SelectAndReadEF(True, _
-            &H5, _
-            &H1, &H5, _
+            LOC_BYTE_ONE_TACHOGRAPH, _
+            LOC_BYTE_TWO_APPLICATION_ID, EXPECTED_LENGTH_APPLICATION_ID_CON, _
             abyResult, abyAppName, , , , True) Then
 
             ' Bytes 3 and 4 form a big-endian record count, joined the same way as in
@@ -1523,8 +1523,8 @@ Partial Friend Class SmartCard
                                      CardProtocol) Then
 
                 If SelectAndReadEF(True, _
-                                      &H5, _
-                                      &H20, &H8B, _
+                                      LOC_BYTE_ONE_TACHOGRAPH, _
+                                      LOC_BYTE_TWO_IDENTIFICATION, EXPECTED_LENGTH_IDENTIFICATION_COM, _
                                       abyResult, abyAppName, , , , True) Then
 
                     ReadIdentification = True
@@ -2252,21 +2252,21 @@ Partial Friend Class SmartCard
 
         ' Only file IDs in this list get a signature record appended after their data. Any other
         ' ID is stored unsigned.
-        If (iFileID = &H501 Or _
-                           iFileID = &H520 Or _
-                           iFileID = &H521 Or _
-                           iFileID = &H502 Or _
-                           iFileID = &H503 Or _
-                           iFileID = &H504 Or _
-                           iFileID = &H505 Or _
-                           iFileID = &H506 Or _
-                           iFileID = &H507 Or _
-                           iFileID = &H508 Or _
-                           iFileID = &H522 Or _
-                           iFileID = &H50A Or _
-                           iFileID = &H50D Or _
-                           iFileID = &H50C Or _
-                           iFileID = &H50B) Then
+        If (iFileID = FILE_LOC_APPLICATION_ID Or _
+                           iFileID = FILE_LOC_IDENTIFICATION Or _
+                           iFileID = FILE_LOC_DRIVING_LICENCE_INFO Or _
+                           iFileID = FILE_LOC_EVENTS_DATA Or _
+                           iFileID = FILE_LOC_FAULTS_DATA Or _
+                           iFileID = FILE_LOC_DRIVER_ACTIVITY_DATA Or _
+                           iFileID = FILE_LOC_VEHICLES_USED Or _
+                           iFileID = FILE_LOC_PLACES Or _
+                           iFileID = FILE_LOC_CURRENT_USAGE Or _
+                           iFileID = FILE_LOC_CONTROL_ACTIVITY_DATA Or _
+                           iFileID = FILE_LOC_SPECIFIC_CONDITIONS Or _
+                           iFileID = FILE_LOC_CALIBRATION Or _
+                           iFileID = FILE_LOC_CONTROLER_ACT_DATA_COM Or _
+                           iFileID = FILE_LOC_CONTROLER_ACT_DATA_CON Or _
+                           iFileID = FILE_LOC_SENSOR_INSTALL_DATA) Then
 
             ' 0x80 is passed as the signature length the response is checked against.
             If ComputeDigitalSignature(CardReference, _
