@@ -153,13 +153,13 @@ Partial Friend Class SmartCard
         '
         ' Reconnect to the card (T=0 or T=1) before starting the transaction.
         '
-        lDwActiveProtocol = 1
+        lDwActiveProtocol = SCARD_PROTOCOL_T0
 
-        ' Preferred protocols 3 means T=0 or T=1 (1 or 2 in PC/SC). SCARD_LEAVE_CARD reconnects
+        ' SCARD_PROTOCOL_Tx is T=0 or T=1. SCARD_LEAVE_CARD reconnects
         ' without resetting the card.
         lRetValue = SCardReconnect(CardReference, _
             SCARD_SHARE_SHARED, _
-            3, _
+            SCARD_PROTOCOL_Tx, _
             SCARD_LEAVE_CARD, lDwActiveProtocol)
 
         If lRetValue = SCARD_S_SUCCESS Then
@@ -243,7 +243,7 @@ Partial Friend Class SmartCard
         miContext = 0
 
         lCount = 1
-        ReaderState(0).dwCurrentState = 0
+        ReaderState(0).dwCurrentState = SCARD_STATE_UNAWARE
         ' The ANSI reader state needs the name as a null-terminated string.
         ReaderState(0).szReader = sReaderName & vbNullChar
         lRet = SCardEstablishContext(SCARD_SCOPE_SYSTEM, 0, 0, miContext)
@@ -330,12 +330,12 @@ Partial Friend Class SmartCard
         Dim pioSendPci As SCARD_IO_REQUEST
 
         Try
-            Dim abyRecv(13784) As Byte
+            Dim abyRecv(BYTE_MAX) As Byte
             Dim abyCommand(6) As Byte
 
             With pioSendPci
                 abyCommand(0) = &H0
-                abyCommand(1) = &HA4
+                abyCommand(1) = INS_SELECT_FILE
                 abyCommand(2) = &H2
                 abyCommand(3) = &HC
                 abyCommand(4) = &H2
@@ -549,7 +549,7 @@ Partial Friend Class SmartCard
         Dim abyCommand(4) As Byte
 
         abyCommand(0) = &H0
-        abyCommand(1) = &HC0
+        abyCommand(1) = INS_GET_RESPONSE
         abyCommand(2) = &H0
         abyCommand(3) = &H0
         abyCommand(4) = bytesExpected
@@ -594,7 +594,7 @@ Partial Friend Class SmartCard
         Dim abyCommand(encryptedRtmData.Length + 4) As Byte
 
         abyCommand(0) = &H80
-        abyCommand(1) = &H2A
+        abyCommand(1) = INS_PERFORM_SECURITY_OPERATION
         abyCommand(2) = &H80
         abyCommand(3) = &HB0
         abyCommand(4) = CByte(encryptedRtmData.Length)
@@ -884,7 +884,7 @@ Partial Friend Class SmartCard
                                                     ' written as 3B 9A CA 00. The write comes after
                                                     ' SingleCardDownloadComplete, and its outcome is
                                                     ' passed to no event.
-                                                    UpdateBinary(CardReference, CardProtocol, 4, Hex(DateDiff("s", New Date(1970, 1, 1), Date.UtcNow, FirstDayOfWeek.Sunday)))
+                                                    UpdateBinary(CardReference, CardProtocol, 4, Hex(DateDiff("s", DATE_ORIGIN, Date.UtcNow, FirstDayOfWeek.Sunday)))
 
                                                 End If
 
@@ -962,7 +962,7 @@ Partial Friend Class SmartCard
         Dim pioSendPci As SCARD_IO_REQUEST
 
         'This could be for T=1 or T=0
-        Dim abyRecv(13784) As Byte
+        Dim abyRecv(BYTE_MAX) As Byte
         Dim abyRecvText(13784) As String
         ' The command is five header bytes plus iDataLength data bytes. iDataLength also becomes
         ' Lc, so it must fit in a Byte for CByte.
@@ -970,7 +970,7 @@ Partial Friend Class SmartCard
         Dim lRetValue As Integer
 
         abyCommand(0) = &H0
-        abyCommand(1) = &HD6
+        abyCommand(1) = INS_UPDATE_BINARY
         abyCommand(2) = P1
         abyCommand(3) = P2
 
@@ -1547,13 +1547,13 @@ Partial Friend Class SmartCard
                                           Optional ByRef sResponse As String = "") As Boolean
 
         Dim pioSendPci As SCARD_IO_REQUEST
-        Dim abyResponse(13784) As Byte
+        Dim abyResponse(BYTE_MAX) As Byte
         Dim lRetValue As Integer
         ' 5 header bytes plus the 128 data bytes announced by Lc 0x80 make 133 elements.
         Dim abyCommand(132) As Byte
 
         abyCommand(0) = &H0
-        abyCommand(1) = &H82
+        abyCommand(1) = INS_EXTERNAL_AUTHENTICATE
         abyCommand(2) = &H0
         abyCommand(3) = &H0
         abyCommand(4) = &H80
@@ -1641,7 +1641,7 @@ Partial Friend Class SmartCard
             lRetValue As Integer
 
         abyCommand(0) = &H0
-        abyCommand(1) = &H84
+        abyCommand(1) = INS_GET_CHALLENGE
         abyCommand(2) = &H0
         abyCommand(3) = &H0
         abyCommand(4) = &H8
@@ -1831,7 +1831,7 @@ Partial Friend Class SmartCard
                                           ByVal protocol As Integer, Optional ByVal errorMessage As String = Nothing) As Boolean
 
         Dim pioSendPci As SCARD_IO_REQUEST
-        Dim response(13784) As Byte
+        Dim response(BYTE_MAX) As Byte
         Dim retValue As Long
 
         Dim abyCommand(3) As Byte
@@ -1839,7 +1839,7 @@ Partial Friend Class SmartCard
         ' The command has no data and no Le. The card keeps the hash of the selected file for the
         ' later signature command.
         abyCommand(0) = &H80
-        abyCommand(1) = &H2A
+        abyCommand(1) = INS_PERFORM_SECURITY_OPERATION
         abyCommand(2) = &H90
         abyCommand(3) = &H0
 
@@ -1896,14 +1896,14 @@ Partial Friend Class SmartCard
 
         Try
 
-            Dim abyRecv(13784) As Byte
+            Dim abyRecv(BYTE_MAX) As Byte
             '&H00, &HA4, &H4, &HC, &H6, abyAppName(0), abyAppname(1),
             '                            abyAppName(2), abyAppName(3), abyAppname(4), abyAppName(5)
             Dim abyCommand(10) As Byte
             Dim lRetValue As Integer
 
             abyCommand(0) = &H0
-            abyCommand(1) = &HA4
+            abyCommand(1) = INS_SELECT_FILE
             abyCommand(2) = &H4
             abyCommand(3) = &HC
             abyCommand(4) = &H6
@@ -1992,7 +1992,7 @@ Partial Friend Class SmartCard
         ReDim abyRecvText(byReturnLength + 1)
 
         abyCommand(0) = &H0
-        abyCommand(1) = &HB0
+        abyCommand(1) = INS_READ_BINARY
 
         abyCommand(2) = P1
         abyCommand(3) = P2
@@ -2079,7 +2079,7 @@ Partial Friend Class SmartCard
                 lCount = 1
 
                 ReaderState(0).szReader = sReaderName & vbNullChar
-                ReaderState(0).dwCurrentState = 0     'SCARD_STATE_UNAWARE
+                ReaderState(0).dwCurrentState = SCARD_STATE_UNAWARE
                 ReaderState(0).Initialize()
 
                 lRet = SCardGetStatusChangeA(miContext, lPtrReaderStates, ReaderState(0), lCount)
@@ -2313,7 +2313,7 @@ Partial Friend Class SmartCard
         Dim lRetValue As Long
 
         abyCommand(0) = &H0
-        abyCommand(1) = &H2A
+        abyCommand(1) = INS_PERFORM_SECURITY_OPERATION
         abyCommand(2) = &H9E
         abyCommand(3) = &H9A
         abyCommand(4) = &H80

@@ -163,7 +163,7 @@ Public Class SmartCardReader
       Dim intReturnVal As Integer
       ' The reader list comes back as names separated by null chars and ended by a double null.
       ' Splitting on Chr(0) leaves empty entries, and the length check below drops them.
-      Dim strReaderNames As New String(Chr(0), 2048)
+      Dim strReaderNames As New String(Chr(0), READER_BUFFER_SIZE)
       Dim intBufferLen As Integer = Len(strReaderNames)
       Dim intMode As Integer = SCARD_SCOPE_USER
       Dim stspMem As String = Nothing
