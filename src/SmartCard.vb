@@ -170,13 +170,13 @@ Partial Friend Class SmartCard
             If lRetValue = SCARD_S_SUCCESS Then
                 BeginTransaction = True
             Else
-                Error_Renamed = "Error attempting new transaction." & vbCrLf & ApiErrorMessage(lRetValue)
+                LastError = "Error attempting new transaction." & vbCrLf & ApiErrorMessage(lRetValue)
             End If
         Else
-            Error_Renamed = "Error reconnecting to the card when attempting a new transaction." & vbCrLf & ApiErrorMessage(lRetValue)
+            LastError = "Error reconnecting to the card when attempting a new transaction." & vbCrLf & ApiErrorMessage(lRetValue)
         End If
 
-        Trace.WriteLine("BeginTransaction [" & Error_Renamed & "]")
+        Trace.WriteLine("BeginTransaction [" & LastError & "]")
 
     End Function
 
@@ -198,10 +198,10 @@ Partial Friend Class SmartCard
         If lRetValue = SCARD_S_SUCCESS Then
             EndTransaction = True
         Else
-            Error_Renamed = "Error ending the transaction." & vbCrLf & ApiErrorMessage(lRetValue)
+            LastError = "Error ending the transaction." & vbCrLf & ApiErrorMessage(lRetValue)
         End If
 
-        Trace.WriteLine("EndTransaction[" & Error_Renamed & "]")
+        Trace.WriteLine("EndTransaction[" & LastError & "]")
 
     End Function
 
@@ -215,7 +215,7 @@ Partial Friend Class SmartCard
     '
     '*******************************************************************************
     Private Function InitialiseReader(ByVal sReaderName As String) As Boolean
-        Dim lRet, lPtrReaderStates, lCount As Integer
+        Dim lRet, lTimeout, lCount As Integer
         Dim InitDelay As Integer = 0
 
         Dim ReaderState(2) As SCARD_READERSTATEA
@@ -250,7 +250,7 @@ Partial Friend Class SmartCard
         If lRet = SCARD_S_SUCCESS Then
             ReaderState(0).Initialize()
 
-            lRet = SCardGetStatusChangeA(miContext, lPtrReaderStates, ReaderState(0), lCount)
+            lRet = SCardGetStatusChangeA(miContext, lTimeout, ReaderState(0), lCount)
             If lRet = SCARD_S_SUCCESS Then
                 'Like the original API, make no assumptions as to card presence.
                 'This function is indicating it succeeded getting the reader status.
@@ -2060,7 +2060,7 @@ Partial Friend Class SmartCard
 
     Friend Function GetCardStatus(ByVal sReaderName As String, _
                                   ByRef sStatus As String, ByRef CardIn As Boolean, ByRef sATR As String) As Boolean
-        Dim lRet, lPtrReaderStates, lCount, lNewContext As Integer
+        Dim lRet, lTimeout, lCount, lNewContext As Integer
         Dim ReaderState(2) As SCARD_READERSTATEA
 
         ' The state is read only after connecting and beginning a transaction. If either fails,
@@ -2082,7 +2082,7 @@ Partial Friend Class SmartCard
                 ReaderState(0).dwCurrentState = SCARD_STATE_UNAWARE
                 ReaderState(0).Initialize()
 
-                lRet = SCardGetStatusChangeA(miContext, lPtrReaderStates, ReaderState(0), lCount)
+                lRet = SCardGetStatusChangeA(miContext, lTimeout, ReaderState(0), lCount)
 
                 If lRet = SCARD_S_SUCCESS Then
                     sStatus = GetEventStatus(ReaderState(0).dwEventState, CardIn)

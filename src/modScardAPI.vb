@@ -241,9 +241,9 @@ Module modScardAPI
 	''' </summary>
 	Private sError As String
 	
-	Public Property Error_Renamed() As String
+	Public Property LastError() As String
 		Get
-			Error_Renamed = sError
+			LastError = sError
 		End Get
 		Set(ByVal Value As String)
 			sError = Value
@@ -565,7 +565,7 @@ Module modScardAPI
 	Public Declare Function SCardGetCardTypeProviderNameA Lib "winscard.dll" (ByVal hContext As Integer, ByRef szCardName As String, ByVal dwProviderId As Integer, ByRef szProvider As String, ByRef pcchProvider As Integer) As Integer
 	Public Declare Function SCardIntroduceReaderGroupA Lib "winscard.dll" (ByVal hContext As Integer, ByRef szGroupName As String) As Integer
 	Public Declare Function SCardForgetReaderGroupA Lib "winscard.dll" (ByVal hContext As Integer, ByRef szGroupName As String) As Integer
-	Public Declare Function SCardIntroduceReaderA Lib "winscard.dll" (ByVal hContext As Integer, ByRef szReadeName As String, ByRef szDeviceName As String) As Integer
+	Public Declare Function SCardIntroduceReaderA Lib "winscard.dll" (ByVal hContext As Integer, ByRef szReaderName As String, ByRef szDeviceName As String) As Integer
 	Public Declare Function SCardForgetReaderA Lib "winscard.dll" (ByVal hContext As Integer, ByRef szReaderName As String) As Integer
 	Public Declare Function SCardAddReaderToGroupA Lib "winscard.dll" (ByVal hContext As Integer, ByRef szReaderName As String, ByRef szGroupName As String) As Integer
 	Public Declare Function SCardRemoveReaderFromGroupA Lib "winscard.dll" (ByVal hContext As Integer, ByRef szReaderName As String, ByRef szGroupName As String) As Integer
@@ -573,7 +573,7 @@ Module modScardAPI
 	Public Declare Function SCardSetCardTypeProviderNameA Lib "winscard.dll" (ByVal hContext As Integer, ByVal szCardName As String, ByVal dwProviderId As Integer, ByVal szProvider As String) As Integer
 	Public Declare Function SCardForgetCardTypeA Lib "winscard.dll" (ByVal hContext As Integer, ByVal szCardName As String) As Integer
 	Public Declare Function SCardLocateCardsA Lib "winscard.dll" (ByVal hContext As Integer, ByVal mszCards As String, ByRef rgReaderStates As SCARD_READERSTATEA, ByVal cReaders As Integer) As Integer
-	Public Declare Function SCardGetStatusChangeA Lib "winscard.dll" (ByVal ByvalhContext As Integer, ByVal dwTimeout As Integer, ByRef rgReaderStates As SCARD_READERSTATEA, ByVal cReaders As Integer) As Integer
+	Public Declare Function SCardGetStatusChangeA Lib "winscard.dll" (ByVal hContext As Integer, ByVal dwTimeout As Integer, ByRef rgReaderStates As SCARD_READERSTATEA, ByVal cReaders As Integer) As Integer
 	Public Declare Function SCardConnectA Lib "winscard.dll" (ByVal hContext As Integer, ByVal szReader As String, ByVal dwShareMode As Integer, ByVal dwPreferredProtocols As Integer, ByRef phCard As Integer, ByRef pdwActiveProtocol As Integer) As Integer
 	Public Declare Function SCardStatusA Lib "winscard.dll" (ByVal hCard As Integer, ByRef mszReaderNames As String, ByRef pcchReaderLen As Integer, ByRef pdwState As Integer, ByRef pdwProtocol As Integer, ByRef pbAtr As Byte, ByRef pcbAtrLen As Integer) As Integer
 	''' <summary>
