@@ -627,9 +627,6 @@ Partial Friend Class SmartCard
 
         Dim bNoErrors As Boolean = False
         Dim abyDecryptedRtmData() As Byte
-        ' encryptedRtmData must be set before this call. Its Length is read outside the Try, so
-        ' Nothing throws to the caller.
-        Dim oRtmDataLength As Object = encryptedRtmData.Length
 
         Try
             If sCardReaderName <> "" Then
@@ -963,7 +960,6 @@ Partial Friend Class SmartCard
 
         'This could be for T=1 or T=0
         Dim abyRecv(BYTE_MAX) As Byte
-        Dim abyRecvText(13784) As String
         ' The command is five header bytes plus iDataLength data bytes. iDataLength also becomes
         ' Lc, so it must fit in a Byte for CByte.
         Dim abyCommand(iDataLength + 4) As Byte
@@ -1445,8 +1441,8 @@ Partial Friend Class SmartCard
             NoOfFaults = abyResult(&H4)
             ' These are two bytes, big-endian. GetHexChar keeps each byte at two hex digits so the
             ' joined string is right: bytes 01 05 give "0105" = 261, whereas "15" would give 21.
-            NoOfActivityLength = CInt("&H" & GetHexChar(CInt(abyResult(&H5))) & GetHexChar(CInt(abyResult(&H6))))
-            NoOfVehicleRecs = CInt("&H" & GetHexChar(CInt(abyResult(&H7))) & GetHexChar(CInt(abyResult(&H8))))
+            NoOfActivityLength = CInt("&H" & GetHexChar(abyResult(&H5)) & GetHexChar(abyResult(&H6)))
+            NoOfVehicleRecs = CInt("&H" & GetHexChar(abyResult(&H7)) & GetHexChar(abyResult(&H8)))
             NoOfPlaceRecs = abyResult(&H9)
 
             Return True
@@ -1470,8 +1466,8 @@ Partial Friend Class SmartCard
 
             NoOfEvents = abyResult(&H3)
             NoOfFaults = abyResult(&H4)
-            NoOfActivityLength = CInt("&H" & GetHexChar(CInt(abyResult(&H5))) & GetHexChar(CInt(abyResult(&H6))))
-            NoOfVehicleRecs = CInt("&H" & GetHexChar(CInt(abyResult(&H7))) & GetHexChar(CInt(abyResult(&H8))))
+            NoOfActivityLength = CInt("&H" & GetHexChar(abyResult(&H5)) & GetHexChar(abyResult(&H6)))
+            NoOfVehicleRecs = CInt("&H" & GetHexChar(abyResult(&H7)) & GetHexChar(abyResult(&H8)))
             NoOfPlaceRecs = abyResult(&H9)
             ' Byte 10 holds the calibration record count; this is why the workshop file is read
             ' with 11 bytes.
@@ -1495,7 +1491,7 @@ Partial Friend Class SmartCard
 
             ' Bytes 3 and 4 form a big-endian record count, joined the same way as in
             ' ReadApplicationIdentification.
-            NoOfControlActivityRecs = CInt("&H" & GetHexChar(CInt(abyResult(&H3))) & GetHexChar(CInt(abyResult(&H4))))
+            NoOfControlActivityRecs = CInt("&H" & GetHexChar(abyResult(&H3)) & GetHexChar(abyResult(&H4)))
 
             Return True
         End If
@@ -1636,7 +1632,6 @@ Partial Friend Class SmartCard
         Dim pioSendPci As SCARD_IO_REQUEST
         ' 10 elements: 8 challenge bytes plus SW1 SW2.
         Dim abyRecv(9) As Byte, _
-            abyRecvText(9) As String, _
             abyCommand(4) As Byte, _
             lRetValue As Integer
 
@@ -1983,13 +1978,11 @@ Partial Friend Class SmartCard
 
         Dim pioSendPci As SCARD_IO_REQUEST
         Dim abyRecv() As Byte
-        Dim abyRecvText() As String
         Dim abyCommand(4) As Byte
         Dim lRetValue As Integer
 
         ' The two extra elements receive SW1 SW2 after the requested data.
         ReDim abyRecv(byReturnLength + 1)
-        ReDim abyRecvText(byReturnLength + 1)
 
         abyCommand(0) = &H0
         abyCommand(1) = INS_READ_BINARY
@@ -2347,11 +2340,11 @@ Partial Friend Class SmartCard
                         abyHeader(0) = CType("&H" & GetHexLorR(iFileID, True), Byte)
                         abyHeader(1) = CType("&H" & GetHexLorR(iFileID), Byte)
                         ' 01 marks a signature record, as opposed to 00 for data in InsertData.
-                        abyHeader(2) = CType("&H01", Byte)
+                        abyHeader(2) = &H1
                         abyHeader(3) = 0
                         ' The length field 00 80 is 128, the signature size asked for in the
                         ' command.
-                        abyHeader(4) = CType("&H" & Hex(&H80), Byte)
+                        abyHeader(4) = &H80
 
                         AppendArrays(abyHeader, abyRecv)
 
