@@ -4,18 +4,15 @@ Module Utils
         Dim datalen = data.Length
         Dim value = New Char(datalen * 2 - 1) {}
         Dim i = 0
-        Dim j = -1
 
         While i < datalen
             Dim b = data(i)
             Dim c = CInt(b >> 4)
-            ' Math.Max returns the incremented j, so characters are written to consecutive slots
-            ' 0, 1, 2 and so on.
-            value(Math.Max(Threading.Interlocked.Increment(j), j - 1)) = ChrW(If(c > 9, c + 55, c + 48))
+            value(i * 2) = ChrW(If(c > 9, c + 55, c + 48))
             c = CInt(b And &HF)
             ' Values 10 to 15 add 55 to give "A" to "F", and 0 to 9 add 48 to give digits, so byte
             ' &H3C becomes "3C".
-            value(Math.Max(Threading.Interlocked.Increment(j), j - 1)) = ChrW(If(c > 9, c + 55, c + 48))
+            value(i * 2 + 1) = ChrW(If(c > 9, c + 55, c + 48))
             i += 1
         End While
 
